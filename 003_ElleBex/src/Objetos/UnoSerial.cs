@@ -1,0 +1,393 @@
+using System;
+using System.IO.Ports;
+using System.Timers;
+using Lansaro_Componentes;
+using Lansaro_Componentes.Excessoes;
+
+namespace ElleBex.Objetos;
+
+/// <summary>
+/// Talks to the single-line device on COM3 and opens a fresh port for each exchange. "B" turns the
+/// device's debug output on and "N" turns it off.
+/// </summary>
+internal class UnoSerial
+{
+	private SerialPort _PortaSerial;
+
+	public string Serial;
+
+	public string Linha;
+
+	public string Sensibilidade;
+
+	public string Silencio;
+
+	public string Canal;
+
+	public bool estaConectavel;
+
+	private bool _AguardaComando;
+
+	private System.Timers.Timer _TimerCmd = new System.Timers.Timer(100.0);
+
+	private ServicoDeDebugMonolinha _SrvDebugMono = null;
+
+	/// <summary>
+	/// Each query below opens and closes its own port. If the first connection fails, Serial, Canal
+	/// and Linha stay null.
+	/// </summary>
+	public UnoSerial()
+	{
+		if (ConectarSerial())
+		{
+			estaConectavel = true;
+			DesconectarSerial();
+			Serial = ObtenhaSerial();
+			Canal = ObtenhaCanal();
+			// True means analog.
+			if (!ehAnalogicaOuDigital())
+			{
+				Linha = "Digital";
+			}
+			else
+			{
+				Linha = "Analógica";
+			}
+		}
+		else
+		{
+			estaConectavel = false;
+		}
+	}
+
+	private bool ehAnalogicaOuDigital()
+	{
+		try
+		{
+			if (ConectarSerial())
+			{
+				// Keeps sending "B" and reading until a reply names the line type, then sends "N"
+				// to stop the debug output.
+				while (true)
+				{
+					_PortaSerial.Write("B");
+					string text = _PortaSerial.ReadExisting();
+					if (text.Contains("ANALOGICO"))
+					{
+						_PortaSerial.Write("N");
+						DesconectarSerial();
+						return true;
+					}
+					if (text.Contains("DIGITAL"))
+					{
+						_PortaSerial.Write("N");
+						DesconectarSerial();
+						return false;
+					}
+				}
+			}
+			// Reached only when the port could not be opened.
+			throw new UnauthorizedAccessException();
+		}
+		catch (Exception ex)
+		{
+			throw ex;
+		}
+	}
+
+	public bool ConectarSerial()
+	{
+		try
+		{
+			if (ConfiguraPorta())
+			{
+				if (!_PortaSerial.IsOpen)
+				{
+					_PortaSerial.Open();
+					if (_PortaSerial.IsOpen)
+					{
+						return true;
+					}
+				}
+				else
+				{
+					return true;
+				}
+			}
+			return false;
+		}
+		catch (UnauthorizedAccessException)
+		{
+			UtilMsgBox.ExibaMsgAdvertencia("O Acesso a porta COM 3 não foi autorizado. \n Isso provavelmente ocorreu porque o serviço do UNO está ativo. Pare o serviço e tente atualizar as configurações do UNO ");
+			return false;
+		}
+		catch (Exception erro)
+		{
+			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+			return false;
+		}
+	}
+
+	private string ObtenhaSerial()
+	{
+		string text = "";
+		string text2 = "";
+		while (ConectarSerial())
+		{
+			try
+			{
+				_PortaSerial.Write("B");
+				_PortaSerial.Write("S");
+				// Waits for the 200 ms timer so the reply has time to arrive before it is read.
+				AguardaTempoComando();
+				text = _PortaSerial.ReadExisting();
+				_PortaSerial.Write("N");
+				DesconectarSerial();
+				string[] array = text.Split(new char[1] { '\r' });
+				if (text != "")
+				{
+					string[] array2 = array;
+					foreach (string text3 in array2)
+					{
+						if (text3.Contains("SERIAL"))
+						{
+							// The serial is the 5 characters starting at index 10 of the line
+							// containing SERIAL. A shorter line throws, and the result is "Erro".
+							text2 = text3.Substring(10, 5);
+							return text2;
+						}
+					}
+				}
+				else
+				{
+					// An empty reply retries with a new connection.
+					continue;
+				}
+			}
+			catch (Exception erro)
+			{
+				LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+				text2 = "Erro";
+			}
+			break;
+		}
+		return text2;
+	}
+
+	private string ObtenhaCanal()
+	{
+		string text = "";
+		try
+		{
+			DebugMonolinha debugMonolinha = ObtenhaServicoDebugMonolinha().ObtenhaDebugMonolinha();
+			text = debugMonolinha.Canal;
+			return text;
+		}
+		catch (Exception erro)
+		{
+			text = "Erro";
+			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+			return text;
+		}
+	}
+
+	private ServicoDeDebugMonolinha ObtenhaServicoDebugMonolinha()
+	{
+		if (_SrvDebugMono == null)
+		{
+			_SrvDebugMono = new ServicoDeDebugMonolinha();
+		}
+		return _SrvDebugMono;
+	}
+
+	private bool ConfiguraPorta()
+	{
+		try
+		{
+			// A new SerialPort is created on every call, with a fixed port name and baud rate.
+			_PortaSerial = new SerialPort();
+			_PortaSerial.BaudRate = 128000;
+			_PortaSerial.PortName = "COM3";
+			if (_PortaSerial != null)
+			{
+				return true;
+			}
+			return false;
+		}
+		catch (Exception erro)
+		{
+			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+			return false;
+		}
+	}
+
+	public void AtualizaConfigDigitais()
+	{
+		while (true)
+		{
+			if (!ConectarSerial())
+			{
+				break;
+			}
+			try
+			{
+				_PortaSerial.Write("B");
+				string text = _PortaSerial.ReadExisting();
+				_PortaSerial.Write("N");
+				string[] array = text.Split(new char[1] { '\r' });
+				// At least two reply lines are needed. Otherwise the method reconnects and tries
+				// again.
+				if (!(text != "") || array.Length <= 1)
+				{
+					DesconectarSerial();
+					continue;
+				}
+				// The first line is overwritten with the second, so the second line is checked
+				// first.
+				array[0] = array[1];
+				string[] array2 = array;
+				foreach (string text2 in array2)
+				{
+					if (text2.Contains("ANALOGICO"))
+					{
+						return;
+					}
+					if (text2.Contains("DIGITAL"))
+					{
+						// Silence is the single digit at index 41 times two, so '3' gives "6". A
+						// non-digit throws.
+						Silencio = (Convert.ToInt32(text2.Substring(41, 1)) * 2).ToString();
+						// The two characters at index 37 map to sensitivity levels 1 to 9. An
+						// unlisted code leaves Sensibilidade unchanged.
+						switch (text2.Substring(37, 2))
+						{
+						case "S1":
+							Sensibilidade = "1";
+							break;
+						case "S4":
+							Sensibilidade = "2";
+							break;
+						case "S9":
+							Sensibilidade = "3";
+							break;
+						case "S@":
+							Sensibilidade = "4";
+							break;
+						case "SI":
+							Sensibilidade = "5";
+							break;
+						case "ST":
+							Sensibilidade = "6";
+							break;
+						case "Sa":
+							Sensibilidade = "7";
+							break;
+						case "Sp":
+							Sensibilidade = "8";
+							break;
+						case "S?":
+							Sensibilidade = "9";
+							break;
+						}
+						return;
+					}
+					DesconectarSerial();
+					break;
+				}
+				continue;
+			}
+			catch (Exception ex)
+			{
+				throw ex;
+			}
+		}
+		DesconectarSerial();
+	}
+
+	public void ConfiguraDigital(int sensibilidade, int silencio)
+	{
+		// Sensitivity 5 and silence 2 send "L52".
+		EnviaDados("L" + sensibilidade.ToString() + silencio.ToString());
+	}
+
+	public void HabilitarDebug()
+	{
+		EnviaDados("B");
+	}
+
+	public void DesabilitarDebug()
+	{
+		EnviaDados("N");
+	}
+
+	public void ConfiguraAnalogico()
+	{
+		// "T" starts the voltage setup, which needs the handset off the hook for 15 seconds.
+		EnviaDados("T");
+		UtilMsgBox.ExibaMsgAdvertencia("Configuração de tensão: Retire o telefone do gancho por 15 segundos. ");
+	}
+
+	private bool EnviaDados(string dados)
+	{
+		try
+		{
+			if (ConectarSerial())
+			{
+				_PortaSerial.Write(dados);
+				DesconectarSerial();
+				return true;
+			}
+			return false;
+		}
+		catch (Exception erro)
+		{
+			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+			return false;
+		}
+	}
+
+	private bool DesconectarSerial()
+	{
+		try
+		{
+			_PortaSerial.Close();
+			_PortaSerial.Dispose();
+			return true;
+		}
+		catch (Exception erro)
+		{
+			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+			return false;
+		}
+	}
+
+	/// <summary>
+	/// Busy-waits until the timer's Elapsed handler, running on another thread, clears the flag
+	/// after about 200 ms.
+	/// </summary>
+	private void AguardaTempoComando()
+	{
+		ConfigureTimerComando();
+		while (_AguardaComando)
+		{
+		}
+	}
+
+	private void ConfigureTimerComando()
+	{
+		_AguardaComando = true;
+		// Replaces the 100 ms timer. The handler stops and disposes it after the first tick.
+		_TimerCmd = new System.Timers.Timer(200.0);
+		_TimerCmd.Elapsed += FinalizaTimerCmd;
+		_TimerCmd.AutoReset = true;
+		_TimerCmd.Enabled = true;
+	}
+
+	private void FinalizaTimerCmd(object source, ElapsedEventArgs e)
+	{
+		_AguardaComando = false;
+		_TimerCmd.Stop();
+		_TimerCmd.Dispose();
+		_TimerCmd = null;
+	}
+}
