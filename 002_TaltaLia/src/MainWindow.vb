@@ -74,7 +74,7 @@ Public Class MainWindow
 
     'Setando a taxa de transferencia para 115200
     Private Sub Button1_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
-        cboBaudRate.SelectedIndex = 10
+        cboBaudRate.SelectedIndex = 12
     End Sub
 
     'Configurar salvo
@@ -112,7 +112,7 @@ Public Class MainWindow
         Try
             _PortaSerial = New SerialPort()
             _PortaSerial.BaudRate = Val(cboBaudRate.SelectionBoxItem)
-            _PortaSerial.PortName = cboPorta.SelectionBoxItem
+            _PortaSerial.PortName = Replace(cboPorta.SelectionBoxItem, " ", "")
 
             If Not _PortaSerial Is Nothing Then
                 Return True

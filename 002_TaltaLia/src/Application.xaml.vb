@@ -1,0 +1,3 @@
+Class Application
+
+End Class
