@@ -12,7 +12,6 @@ using Lansaro_Componentes.Excessoes;
 using Lansaro_Componentes.ObjetosDeNegocio;
 using Lansaro_Componentes.Servicos;
 using Lansaro_Componentes.Utilidades;
-using ElleBex.Interfaces;
 using ElleBex.Objetos;
 using ElleBex.UserControls;
 

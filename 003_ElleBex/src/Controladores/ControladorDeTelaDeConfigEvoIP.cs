@@ -4,12 +4,10 @@ using Lansaro_Componentes;
 using Lansaro_Componentes.ObjetosDeNegocio;
 using System.ServiceProcess;
 using ElleBex.UserControls;
-using OperaWindowsService;
 using Lansaro_Componentes.Servicos;
 using System.Windows.Controls;
 using System.Windows.Input;
 using Lansaro_Componentes.Excessoes;
-using ElleBex.Forms;
 using ElleBex.Utilidades;
 
 

@@ -8,8 +8,6 @@ using Lansaro_Componentes.Enumeradores;
 
 using ElleBex.UserControls;
 using ElleBex.Utilidades;
-using ElleBex.Base;
-using ElleBex.Tabelas;
 
 namespace ElleBex.Controladores
 {

@@ -1,12 +1,9 @@
 using ElleBex.UserControls;
-using ElleBex.Base;
-using ElleBex.Enumeradores;
 using ElleBex.Utilidades;
 
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media.Animation;
-using Lansaro_Componentes.Tabelas;
 using Lansaro_Componentes.Excessoes;
 
 

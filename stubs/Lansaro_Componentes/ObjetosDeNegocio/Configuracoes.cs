@@ -50,18 +50,19 @@ namespace Lansaro_Componentes.ObjetosDeNegocio
     public class ConexaoDeHardware
     {
         public ConexaoDeHardware() { }
-        public ConexaoDeHardware(string SerialHardware, string IP, bool EstaConectado, ProdutosLansaro Produto)
+        public ConexaoDeHardware(string SerialHardware, string IpHardware, bool EstaConectado, ProdutosLansaro ProdutoLansaro)
         {
             this.SerialHardware = SerialHardware;
-            this.IP = IP;
+            this.IpHardware = IpHardware;
             this.EstaConectado = EstaConectado;
-            this.Produto = Produto;
+            this.ProdutoLansaro = ProdutoLansaro;
             DataDaConexao = DateTime.Now;
         }
         public string SerialHardware { get; set; }
-        public string IP { get; set; }
+        /// <summary>The recorder's IP, or the serial port of a single-line device.</summary>
+        public string IpHardware { get; set; }
         public bool EstaConectado { get; set; }
-        public ProdutosLansaro Produto { get; set; }
+        public ProdutosLansaro ProdutoLansaro { get; set; }
         public DateTime DataDaConexao { get; set; }
     }
 
@@ -119,5 +120,87 @@ namespace Lansaro_Componentes.ObjetosDeNegocio
         public bool NotificaLinhaDesconectada { get; set; }
         public bool NotificaPoucoEspacoDisco { get; set; }
         public bool NotificaGravacaoDeletada { get; set; }
+    }
+
+    public class NotificacaoMonolinha : NotificacaoEvoIP
+    {
+        public NotificacaoMonolinha() { }
+        public NotificacaoMonolinha(bool PercaConexao, bool NotificaLinhaDesconectada, bool NotificaPoucoEspacoDisco, bool NotificaGravacaoDeletada)
+            : base(PercaConexao, NotificaLinhaDesconectada, NotificaPoucoEspacoDisco, NotificaGravacaoDeletada) { }
+    }
+
+    public class NotificacaoE1
+    {
+        public NotificacaoE1() { }
+        public NotificacaoE1(bool NotificaArquivoExcluido, bool NotificaPoucoEspacoDisco, bool NotificaPercaDeSinal)
+        {
+            this.NotificaArquivoExcluido = NotificaArquivoExcluido;
+            this.NotificaPoucoEspacoDisco = NotificaPoucoEspacoDisco;
+            this.NotificaPercaDeSinal = NotificaPercaDeSinal;
+        }
+        public bool NotificaArquivoExcluido { get; set; }
+        public bool NotificaPoucoEspacoDisco { get; set; }
+        public bool NotificaPercaDeSinal { get; set; }
+    }
+
+    public class Destinatario
+    {
+        public Destinatario() { }
+        public Destinatario(string EmailDestinatario) { this.EmailDestinatario = EmailDestinatario; }
+        public string EmailDestinatario { get; set; }
+    }
+
+    public class ProdutoLansaro
+    {
+        public ProdutosLansaro Produto { get; set; }
+        public string DescricaoDoProduto { get; set; }
+        public bool EstaInstalado { get; set; }
+    }
+
+    public class UsuarioDoCanal
+    {
+        public UsuarioDoCanal() { }
+        public UsuarioDoCanal(int Codigo, int CanalDoUsuario, string NomeDoUsuario, string Ramal, string Email, string Departamento,
+            string Cargo, string Telefone, string Celular, string Foto, string Observacao)
+        {
+            this.Codigo = Codigo; this.CanalDoUsuario = CanalDoUsuario; this.NomeDoUsuario = NomeDoUsuario;
+            this.Ramal = Ramal; this.Email = Email; this.Departamento = Departamento; this.Cargo = Cargo;
+            this.Telefone = Telefone; this.Celular = Celular; this.Foto = Foto; this.Observacao = Observacao;
+        }
+        public int Codigo { get; set; }
+        public int CanalDoUsuario { get; set; }
+        public string NomeDoUsuario { get; set; }
+        public string Ramal { get; set; }
+        public string Email { get; set; }
+        public string Departamento { get; set; }
+        public string Cargo { get; set; }
+        public string Telefone { get; set; }
+        public string Celular { get; set; }
+        public string Foto { get; set; }
+        public string Observacao { get; set; }
+    }
+
+    /// <summary>An executable that the Lansaro service manager watches and restarts.</summary>
+    public class ArquivoExeParaMonitoramento
+    {
+        public string NomeDoArquivo { get; set; }
+    }
+
+    public class ConfiguracaoBancoDeDados
+    {
+        public ConfiguracaoBancoDeDados() { }
+        public ConfiguracaoBancoDeDados(int TipoBanco, string StringDeConexao)
+        {
+            this.TipoBanco = TipoBanco;
+            this.StringDeConexao = StringDeConexao;
+        }
+        public int TipoBanco { get; set; }
+        public string StringDeConexao { get; set; }
+    }
+
+    public class AjustesInbox
+    {
+        public DateTime Data { get; set; }
+        public ConfigRedeInbox Rede { get; set; }
     }
 }

@@ -10,14 +10,28 @@ namespace Lansaro_Componentes.Servicos
     public class ServicoDeConfiguracaoDeNotificacao
     {
         static string NomeEmail(ProdutosLansaro Produto) => "Email_" + (int)Produto;
+        static string NomeNotificacao(ProdutosLansaro Produto) => "Notificacao_" + (int)Produto;
 
         public ConfiguracaoDeEmail ObtenhaConfiguracaoDeEmail(ProdutosLansaro Produto) => Dados.Leia<ConfiguracaoDeEmail>(NomeEmail(Produto));
 
+        /// <summary>The e-mail settings saved for any product, offered to a product that has none.</summary>
+        public ConfiguracaoDeEmail ObtenhaConfiguracaoDeEmailPadrao() =>
+            Enum.GetValues<ProdutosLansaro>().Distinct().Select(ObtenhaConfiguracaoDeEmail).FirstOrDefault(c => c != null);
+
         public void SalveConfiguracaoDeEmail(ConfiguracaoDeEmail Config) => Dados.Grave(NomeEmail(Config.ProdutoLansaro), Config);
 
-        public NotificacaoEvoIP ObtenhaConfiguracaoNotificacaoEvoIP() => Dados.Leia<NotificacaoEvoIP>("Notificacao_" + (int)ProdutosLansaro.EvoIp);
+        public void RemovaNotificaoEmail(ProdutosLansaro Produto)
+        {
+            Dados.Remova(NomeEmail(Produto));
+            Dados.Remova(NomeNotificacao(Produto));
+        }
 
-        public void SalveConfiguracaoDeNotificacaoEvoIP(NotificacaoEvoIP Config) => Dados.Grave("Notificacao_" + (int)ProdutosLansaro.EvoIp, Config);
+        public NotificacaoEvoIP ObtenhaConfiguracaoNotificacaoEvoIP() => Dados.Leia<NotificacaoEvoIP>(NomeNotificacao(ProdutosLansaro.EvoIp));
+        public void SalveConfiguracaoDeNotificacaoEvoIP(NotificacaoEvoIP Config) => Dados.Grave(NomeNotificacao(ProdutosLansaro.EvoIp), Config);
+        public NotificacaoMonolinha ObtenhaConfiguracaoNotificacaoMonolinha() => Dados.Leia<NotificacaoMonolinha>(NomeNotificacao(ProdutosLansaro.MonoLinha));
+        public void SalveConfiguracaoDeNotificacaoMonolinha(NotificacaoMonolinha Config) => Dados.Grave(NomeNotificacao(ProdutosLansaro.MonoLinha), Config);
+        public NotificacaoE1 ObtenhaConfiguracaoNotificacaoE1() => Dados.Leia<NotificacaoE1>(NomeNotificacao(ProdutosLansaro.E1));
+        public void SalveConfiguracaoDeNotificacaoE1(NotificacaoE1 Config) => Dados.Grave(NomeNotificacao(ProdutosLansaro.E1), Config);
     }
 
     public class ServicoDeNotificacao

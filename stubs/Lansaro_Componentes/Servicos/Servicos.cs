@@ -70,13 +70,13 @@ namespace Lansaro_Componentes.Servicos
     {
         public void GraveConexaoHardware(ConexaoDeHardware Hardware)
         {
-            var lista = ObtenhaConexoesDeHardware();
+            var lista = ObtenhaHardwaresConectados();
             lista.RemoveAll(h => h.SerialHardware == Hardware.SerialHardware);
             lista.Add(Hardware);
             Dados.Grave("ConexoesDeHardware", lista);
         }
 
-        public List<ConexaoDeHardware> ObtenhaConexoesDeHardware() => Dados.LeiaLista<ConexaoDeHardware>("ConexoesDeHardware");
+        public List<ConexaoDeHardware> ObtenhaHardwaresConectados() => Dados.LeiaLista<ConexaoDeHardware>("ConexoesDeHardware");
     }
 
     /// <summary>Live-listening requests that supervisors leave in EscutaEmTempoReal.xml.</summary>

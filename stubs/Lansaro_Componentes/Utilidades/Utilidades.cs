@@ -9,6 +9,29 @@ namespace Lansaro_Componentes.Utilidades
 {
     public static class UtilDiretorio
     {
+        /// <summary>The program's folder, ending with a separator.</summary>
+        public static string ObtenhaDiretorioDaAplicacao() => AppContext.BaseDirectory;
+
+        public static string ObtenhaDiretorioDeImagensDaApp() => Path.Combine(AppContext.BaseDirectory, "Imagens");
+
+        /// <summary>The users' photos (user_NNNNN.jpg), kept in the data folder.</summary>
+        public static string ObtenhaDiretorioImagemUsuarios() => Path.Combine(Dados.Pasta(), "ImagensUsuarios");
+
+        /// <summary>A full path to a folder that exists or can be created.</summary>
+        public static bool DiretorioEhValido(string Caminho)
+        {
+            try
+            {
+                if (!Path.IsPathFullyQualified(Caminho)) return false;
+                Directory.CreateDirectory(Caminho);
+                return true;
+            }
+            catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException || ex is ArgumentException || ex is NotSupportedException)
+            {
+                return false;
+            }
+        }
+
         /// <summary>The day's folder under the recordings folder, created if missing.</summary>
         public static string ObtenhaDiretorioDoDia(string Caminho)
         {
@@ -98,6 +121,12 @@ namespace Lansaro_Componentes.Utilidades
 
     public static class UtilProtocolo
     {
+        /// <summary>Starts the protocol numbering, once the protocol licence is validated.</summary>
+        public static void criaTbProtocolo()
+        {
+            if (Dados.Leia<int?>("UltimoProtocolo") == null) Dados.Grave("UltimoProtocolo", 0);
+        }
+
         public static int obtemUltimoCodigo() => Dados.Leia<int>("UltimoProtocolo");
 
         /// <summary>yyyyMMdd, the channel in three digits and the sequence in six.</summary>
@@ -152,5 +181,34 @@ namespace Lansaro_Componentes.Utilidades
     {
         public static void CadastreCanalDeGravacao(int NumeroDoCanal, bool EstaAtivo) =>
             new Servicos.ServicoDeCanal().GraveCanal(new ObjetosDeNegocio.Canal(NumeroDoCanal, EstaAtivo));
+
+        /// <summary>A channel not registered records.</summary>
+        public static bool CanalEstaAtivo(int NumeroDoCanal) =>
+            new Servicos.ServicoDeCanal().ObtenhaTodosOsCanais().Find(c => c.NumeroDoCanal == NumeroDoCanal)?.EstaAtivo ?? true;
+
+        /// <summary>The channel number the system uses for a recorder's line: line 1 is the recorder's first line number.</summary>
+        public static int ObtenhaNumeroCanalDeslocado(int CanalReal, int NumeroDaPrimeiraLinha) => CanalReal + NumeroDaPrimeiraLinha - 1;
+    }
+
+    public static class UtilIP
+    {
+        /// <summary>Four dotted numbers from 0 to 255.</summary>
+        public static bool IPehValido(string IP)
+        {
+            if (string.IsNullOrEmpty(IP)) return false;
+            string[] partes = IP.Split('.');
+            return partes.Length == 4 && partes.All(p => p.Length > 0 && p.Length <= 3 && p.All(char.IsDigit) && int.Parse(p) <= 255);
+        }
+
+        /// <summary>This machine's first IPv4 address on a working network adapter.</summary>
+        public static string ObtenhaIPLocal() => System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces()
+            .Where(n => n.OperationalStatus == System.Net.NetworkInformation.OperationalStatus.Up && n.NetworkInterfaceType != System.Net.NetworkInformation.NetworkInterfaceType.Loopback)
+            .SelectMany(n => n.GetIPProperties().UnicastAddresses)
+            .Select(a => a.Address).FirstOrDefault(a => a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork)?.ToString() ?? "127.0.0.1";
+    }
+
+    public static class UtilEmail
+    {
+        public static bool EmailEhValido(string Email) => System.Net.Mail.MailAddress.TryCreate(Email, out var m) && m.Address == Email;
     }
 }
