@@ -75,7 +75,10 @@ namespace ElleBex.Formularios
             MostreInformacoesDeConfigGravador();
             VerifiqueLinhaDigital();
 
-            MostreConfiguracoesDeRedeDoGravador();
+            if (ehInbox)
+                MostreConfiguracoesDeRedeDoGravadorInbox();
+            else
+                MostreConfiguracoesDeRedeDoGravador();
         }
 
         /// <summary>
