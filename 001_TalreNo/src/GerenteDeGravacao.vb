@@ -113,6 +113,7 @@ Public Class GerenteDeGravacao
             _ConfigCanalGravacao = ObtenhaConfiguracaoCanalGravacao()
             CarregueDicionarioDeCanaisHabilitados()
             GereOcorrenciaInicializacaoSoftwareGravacao()
+            RegistreXmlSofwareIniciado()
             UtilLogSistema.GereLog("Configurações Carregadas", ProdutosLansaro.TalreNo)
             If Not _ConfiguracaoGravacao Is Nothing Then
                 InicializeUDP()

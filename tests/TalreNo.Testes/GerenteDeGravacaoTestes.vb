@@ -223,4 +223,17 @@ Public Class GerenteDeGravacaoTestes
         Assert.Empty(LigacoesDoCanal(12))
         Assert.Contains("As configurações de gravação não foram efetuadas", File.ReadAllText(Path.Combine(Dados.Pasta(), "Sistema.log")))
     End Sub
+
+    <Fact>
+    Public Sub LigacoesDaExecucaoAnteriorVoltamAoArquivoComoParadas()
+        NovaPastaDeDados()
+        Dim Anterior As New LigacaoEmAndamento With {.Produto = ProdutosLansaro.TalreNo, .NumeroDoCanal = 13, .EstaGravando = True, .ChamadaEmMemoria = True, .SerialDoHardWare = "EVO0013"}
+        UtilLigacaoEmAndamento.GereXmlListaDeLigacoes(ProdutosLansaro.TalreNo, New Dictionary(Of Integer, LigacaoEmAndamento) From {{13, Anterior}}, Nothing)
+        Inicie()
+
+        Assert.True(Espere(Function()
+                               Dim L As LigacaoEmAndamento = UtilLigacaoEmAndamento.ObtenhaXmlListaDeLigacoes(ProdutosLansaro.TalreNo).FirstOrDefault(Function(x) x.NumeroDoCanal = 13)
+                               Return L IsNot Nothing AndAlso Not L.EstaGravando AndAlso Not L.ChamadaEmMemoria
+                           End Function))
+    End Sub
 End Class
