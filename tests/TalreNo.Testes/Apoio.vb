@@ -122,3 +122,52 @@ Public Module Apoio
         Return Mensagens
     End Function
 End Module
+
+''' <summary>Um servidor SMTP mínimo em 127.0.0.1 que guarda o texto de cada mensagem recebida.</summary>
+Public Class ServidorSmtp
+    Implements IDisposable
+    Private ReadOnly _Ouvinte As New TcpListener(IPAddress.Loopback, 0)
+    Public ReadOnly Mensagens As New Concurrent.ConcurrentQueue(Of String)
+
+    Public Sub New()
+        _Ouvinte.Start()
+        Call New Threading.Thread(AddressOf Atenda) With {.IsBackground = True}.Start()
+    End Sub
+
+    Public ReadOnly Property Porta As Integer
+        Get
+            Return CType(_Ouvinte.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
+    Private Sub Atenda()
+        Try
+            Do
+                Using Cliente As TcpClient = _Ouvinte.AcceptTcpClient(), Leitor As New StreamReader(Cliente.GetStream()), Escritor As New StreamWriter(Cliente.GetStream()) With {.AutoFlush = True, .NewLine = vbCrLf}
+                    Escritor.WriteLine("220 teste")
+                    Dim Linha As String = Leitor.ReadLine()
+                    Do While Linha IsNot Nothing AndAlso Not Linha.StartsWith("QUIT")
+                        If Linha.StartsWith("DATA") Then
+                            Escritor.WriteLine("354 envie")
+                            Dim Texto As New StringBuilder()
+                            Linha = Leitor.ReadLine()
+                            Do Until Linha = "."
+                                Texto.AppendLine(Linha)
+                                Linha = Leitor.ReadLine()
+                            Loop
+                            Mensagens.Enqueue(Texto.ToString())
+                        End If
+                        Escritor.WriteLine("250 ok")
+                        Linha = Leitor.ReadLine()
+                    Loop
+                    Escritor.WriteLine("221 tchau")
+                End Using
+            Loop
+        Catch ex As SocketException
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Ouvinte.Stop()
+    End Sub
+End Class

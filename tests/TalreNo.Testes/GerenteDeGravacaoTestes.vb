@@ -4,6 +4,7 @@ Imports System.Net.Sockets
 Imports Lansaro_Componentes
 Imports Lansaro_Componentes.Enumeradores
 Imports Lansaro_Componentes.ObjetosDeNegocio
+Imports Lansaro_Componentes.Servicos
 Imports Lansaro_Componentes.Utilidades
 Imports Xunit
 
@@ -94,20 +95,28 @@ Public Class GerenteDeGravacaoTestes
     End Sub
 
     <Fact>
-    Public Sub GravadorQueSeCalaEncerraSuasLigacoesERegistraAPercaDeConexao()
+    Public Sub GravadorQueSeCalaEncerraSuasLigacoesRegistraEAvisaAPercaDeConexao()
         Dim Porta As Integer = NovaPastaDeDados()
-        Inicie()
-        Envie(Porta, PacoteComSerial(11, 5, "EVO0005"))
-        For q As Integer = 0 To 9
-            Envie(Porta, PacoteDeAudio(5, Amostras(160, q)))
-        Next
+        Using Smtp As New ServidorSmtp()
+            Dim Config As New ServicoDeConfiguracaoDeNotificacao()
+            Config.SalveConfiguracaoDeNotificacaoEvoIP(New NotificacaoEvoIP(True, False, False, False))
+            Config.SalveConfiguracaoDeEmail(New ConfiguracaoDeEmail With {.ProdutoLansaro = ProdutosLansaro.IP_EVO, .Remetente = "gravador@teste.local",
+                .Smtp = "127.0.0.1", .Porta = Smtp.Porta.ToString(), .ListaDeDestinatarios = New List(Of String) From {"supervisor@teste.local"}})
+            Inicie()
+            Envie(Porta, PacoteComSerial(11, 5, "EVO0005"))
+            For q As Integer = 0 To 9
+                Envie(Porta, PacoteDeAudio(5, Amostras(160, q)))
+            Next
 
-        Assert.True(Espere(Function() LigacoesDoCanal(5).Count = 1, UDPServidor.SEGUNDOS_SEM_PACOTES + 5))
-        Assert.Equal(OcorrenciasDoSistema.Conexao_nterrompida_com_Hardware, CType(LigacoesDoCanal(5)(0).CodigoOcorrenciaDuranteGravacao, OcorrenciasDoSistema))
-        Dim Tipos As List(Of Integer) = OcorrenciasDoSerial("EVO0005").Select(Function(o) o.Tipo).ToList()
-        Assert.Equal(New Integer() {OcorrenciasDoSistema.Conexao_Reestabelecida_com_Hardware, OcorrenciasDoSistema.Conexao_nterrompida_com_Hardware}, Tipos)
-        Dim Conexao As ConexaoDeHardware = Dados.LeiaLista(Of ConexaoDeHardware)("ConexoesDeHardware").Single(Function(h) h.SerialHardware = "EVO0005")
-        Assert.False(Conexao.EstaConectado)
+            Assert.True(Espere(Function() LigacoesDoCanal(5).Count = 1, UDPServidor.SEGUNDOS_SEM_PACOTES + 5))
+            Assert.Equal(OcorrenciasDoSistema.Conexao_nterrompida_com_Hardware, CType(LigacoesDoCanal(5)(0).CodigoOcorrenciaDuranteGravacao, OcorrenciasDoSistema))
+            Assert.True(Espere(Function() OcorrenciasDoSerial("EVO0005").Count = 2))
+            Dim Tipos As List(Of Integer) = OcorrenciasDoSerial("EVO0005").Select(Function(o) o.Tipo).ToList()
+            Assert.Equal(New Integer() {OcorrenciasDoSistema.Conexao_Reestabelecida_com_Hardware, OcorrenciasDoSistema.Conexao_nterrompida_com_Hardware}, Tipos)
+            Dim Conexao As ConexaoDeHardware = Dados.LeiaLista(Of ConexaoDeHardware)("ConexoesDeHardware").Single(Function(h) h.SerialHardware = "EVO0005")
+            Assert.False(Conexao.EstaConectado)
+            Assert.Contains(Smtp.Mensagens, Function(m) m.Contains("EVO0005"))
+        End Using
     End Sub
 
     <Fact>
