@@ -62,11 +62,12 @@ namespace ElleBex.Utilidades
         }
 
         /// <summary>
-        /// The inBox recorder is configured through its server; the selected row is the recorder.
+        /// The inBox recorder is configured through its server. In inBox mode the grid's only row,
+        /// the selected one, is the recorder.
         /// </summary>
         public static void AbreTelaConfigGravador(RastreioIP EvoInbox, RastreioIP ServidorInbox, RastreioIP Selecionado, ConfigEvoIP UserControlConfigEvo)
         {
-            AbraDialogo(new FrmConfigGravador(EvoInbox ?? Selecionado, ServidorInbox, UserControlConfigEvo));
+            AbraDialogo(new FrmConfigGravador(EvoInbox, ServidorInbox, UserControlConfigEvo));
         }
 
         public static void AbreTelaInformacoesGravadorEvoIP(RastreioIP Gravador)
