@@ -2,7 +2,6 @@
 // configuration sent to them. The devices can't be had here: the recorders "on the network"
 // are the list in GravadoresNaRede.xml in the data folder, and a configuration sent to one is
 // applied to its entry there, as the device would apply it.
-using System.Net.NetworkInformation;
 using Lansaro_Componentes.Enumeradores;
 using Lansaro_Componentes.ObjetosDeNegocio;
 

@@ -172,10 +172,7 @@ namespace Lansaro_Componentes.Utilidades
             }
         }
     }
-}
 
-namespace Lansaro_Componentes.Utilidades
-{
     /// <summary>Channels on or off, as the configurator saves them and the recording service reads them.</summary>
     public static class UtilCanal
     {
