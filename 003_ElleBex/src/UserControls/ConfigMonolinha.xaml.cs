@@ -213,7 +213,7 @@ namespace ElleBex.UserControls {
                 
                 // Unchecking runs chkHabilitar_Unchecked, which clears and disables both silence
                 // fields. A line type that is neither value leaves the box as it was.
-                if (lblLinha.Content.Equals("Analógico")) chkHabilitar.IsChecked = false;
+                if (lblLinha.Content.Equals("Analógica")) chkHabilitar.IsChecked = false;
                 if (lblLinha.Content.Equals("Digital")){
                     // The box is checked first, which enables the fields, and then the saved
                     // Sensibilidade and Silencio values are loaded.
