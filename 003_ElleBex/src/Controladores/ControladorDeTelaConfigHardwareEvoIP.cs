@@ -203,8 +203,9 @@ namespace ElleBex.Controladores
         }
 
         /// <summary>
-        /// For non-Evo recorders, registers each line from 1 to QuantidadeDeLinhas as a recording
-        /// channel with its enabled flag.
+        /// For non-Evo recorders, registers each line from 1 to QuantidadeDeLinhas with its enabled
+        /// flag under its shifted channel number (UtilCanal.ObtenhaNumeroCanalDeslocado), the number
+        /// the configuration window and the recording service read.
         /// </summary>
         private void desabiliteLinhasConfigCanal(RastreioIP GravadorConfigurado)
         {
@@ -215,35 +216,35 @@ namespace ElleBex.Controladores
                 {
                     switch (i)
                     {
-                        case 1: UtilCanal.CadastreCanalDeGravacao(1, GravadorConfigurado.Linha01EstaHabilitada);
+                        case 1: UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(1, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha01EstaHabilitada);
                             break;
 
                         case 2:
-                            UtilCanal.CadastreCanalDeGravacao(2, GravadorConfigurado.Linha02EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(2, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha02EstaHabilitada);
                             break;
 
                         case 3:
-                            UtilCanal.CadastreCanalDeGravacao(3, GravadorConfigurado.Linha03EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(3, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha03EstaHabilitada);
                             break;
 
                         case 4:
-                            UtilCanal.CadastreCanalDeGravacao(4, GravadorConfigurado.Linha04EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(4, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha04EstaHabilitada);
                             break;
 
                         case 5:
-                            UtilCanal.CadastreCanalDeGravacao(5, GravadorConfigurado.Linha05EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(5, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha05EstaHabilitada);
                             break;
 
                         case 6:
-                            UtilCanal.CadastreCanalDeGravacao(6, GravadorConfigurado.Linha06EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(6, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha06EstaHabilitada);
                             break;
 
                         case 7:
-                            UtilCanal.CadastreCanalDeGravacao(7, GravadorConfigurado.Linha07EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(7, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha07EstaHabilitada);
                             break;
 
                         case 8:
-                            UtilCanal.CadastreCanalDeGravacao(8, GravadorConfigurado.Linha08EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(8, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha08EstaHabilitada);
                             break;
                     }
                 }
