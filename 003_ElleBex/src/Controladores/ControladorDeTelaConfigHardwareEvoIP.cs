@@ -214,37 +214,38 @@ namespace ElleBex.Controladores
                 // Lines above 8 have no case and are skipped.
                 for (int i = 1; i <= _Tela.Gravador.QuantidadeDeLinhas; i++)
                 {
+                    int CanalDeslocado = UtilCanal.ObtenhaNumeroCanalDeslocado(i, GravadorConfigurado.NumeroDaPrimeiraLinha);
                     switch (i)
                     {
-                        case 1: UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(1, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha01EstaHabilitada);
+                        case 1: UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha01EstaHabilitada);
                             break;
 
                         case 2:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(2, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha02EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha02EstaHabilitada);
                             break;
 
                         case 3:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(3, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha03EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha03EstaHabilitada);
                             break;
 
                         case 4:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(4, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha04EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha04EstaHabilitada);
                             break;
 
                         case 5:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(5, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha05EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha05EstaHabilitada);
                             break;
 
                         case 6:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(6, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha06EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha06EstaHabilitada);
                             break;
 
                         case 7:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(7, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha07EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha07EstaHabilitada);
                             break;
 
                         case 8:
-                            UtilCanal.CadastreCanalDeGravacao(UtilCanal.ObtenhaNumeroCanalDeslocado(8, GravadorConfigurado.NumeroDaPrimeiraLinha), GravadorConfigurado.Linha08EstaHabilitada);
+                            UtilCanal.CadastreCanalDeGravacao(CanalDeslocado, GravadorConfigurado.Linha08EstaHabilitada);
                             break;
                     }
                 }
