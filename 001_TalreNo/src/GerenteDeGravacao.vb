@@ -604,10 +604,10 @@ Public Class GerenteDeGravacao
                 Tempo = DateDiff(DateInterval.Minute, InicioDaLigacao, Now())
                 Return Tempo >= _ConfiguracaoGravacao.TempoDuracaoMaximaGravacao
             Else
-                Return True
+                Return False
             End If
         End If
-        Return True
+        Return False
     End Function
     Private Sub AtualizeLigacaoStop(ByRef LigacaoEmCurso As Ligacao, ByVal Canal As Integer, ByVal Buffer As Byte())
         LigacaoEmCurso.DataDeFimDaLigacao = Now()

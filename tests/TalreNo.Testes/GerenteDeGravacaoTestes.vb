@@ -138,6 +138,18 @@ Public Class GerenteDeGravacaoTestes
     End Sub
 
     <Fact>
+    Public Sub DuracaoMaximaZeroNaoEncerraALigacao()
+        Dim Porta As Integer = NovaPastaDeDados(TempoMaximo:=0)
+        Inicie()
+        Dim Audio As Byte() = EnvieLigacao(Porta, 14, "EVO0014", 30)
+
+        Assert.True(Espere(Function() LigacoesDoCanal(14).Count = 1))
+        Dim Lig As Ligacao = LigacoesDoCanal(14)(0)
+        Assert.Equal(OcorrenciasDoSistema.Sucesso, CType(Lig.CodigoOcorrenciaDuranteGravacao, OcorrenciasDoSistema))
+        Assert.Equal(Audio, File.ReadAllBytes(Lig.NomeDoArquivo).Skip(44).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub DoisSeriaisNoMesmoCanalNaoSaoGravados()
         Dim Porta As Integer = NovaPastaDeDados()
         Inicie()
