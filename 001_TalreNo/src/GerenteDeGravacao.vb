@@ -124,7 +124,11 @@ Public Class GerenteDeGravacao
         Catch ex As Exception
             Excessoes.LansaroGerenciadorDeExcessoes.RegistreExcessao(ex)
             If Not _IniciouUDP Then
-                InicializeUDP()
+                Try
+                    InicializeUDP()
+                Catch exUDP As Exception
+                    Excessoes.LansaroGerenciadorDeExcessoes.RegistreExcessao(exUDP)
+                End Try
             End If
         End Try
     End Sub
@@ -258,6 +262,7 @@ Public Class GerenteDeGravacao
                 End If
             End If
         Catch ex As Exception
+            Excessoes.LansaroGerenciadorDeExcessoes.RegistreExcessao(ex)
         End Try
     End Sub
     Private Sub GereLogPercaConexao(ByVal ehPercaDeConexao As Boolean, ByVal Ligacao As Ligacao)
@@ -539,6 +544,7 @@ Public Class GerenteDeGravacao
                 End If
             End If
         Catch ex As Exception
+            Excessoes.LansaroGerenciadorDeExcessoes.RegistreExcessao(ex)
         Finally
             RegistraXml()
         End Try
@@ -799,9 +805,10 @@ Public Class GerenteDeGravacao
             Srv = New Servicos.ServicoDeCanal()
             Lista = Srv.ObtenhaTodosOsCanais()
             For Each Cnl As Canal In Lista
-                _DicCanaisHabilitados.Add(Cnl.NumeroDoCanal, Cnl.EstaAtivo)
+                _DicCanaisHabilitados(Cnl.NumeroDoCanal) = Cnl.EstaAtivo
             Next
         Catch ex As Exception
+            Excessoes.LansaroGerenciadorDeExcessoes.RegistreExcessao(ex)
         End Try
     End Sub
     Private Function CanalEstaEmConflito(ByVal Canal As Integer) As Boolean
