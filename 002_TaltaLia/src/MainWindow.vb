@@ -244,7 +244,7 @@ ExibeMsgAdvertencia:
                 ' chunk may be a partial line.
                 Me.txtRecepcao.Text = Me._PortaSerial.ReadExisting() & vbCrLf & Me.txtRecepcao.Text
             Else
-                Me.txtRecepcao.Text = Me._PortaSerial.ReadExisting
+                Me.txtRecepcao.Text = Me.txtRecepcao.Text & Me._PortaSerial.ReadExisting
             End If
         End If
 
