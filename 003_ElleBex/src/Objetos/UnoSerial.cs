@@ -26,7 +26,12 @@ internal class UnoSerial
 
 	public bool estaConectavel;
 
-	private bool _AguardaComando;
+	private volatile bool _AguardaComando;
+
+	/// <summary>
+	/// Replies read, each after the 200 ms command wait, before a query gives up: about 5 s.
+	/// </summary>
+	private const int TENTATIVAS_DE_LEITURA = 25;
 
 	private System.Timers.Timer _TimerCmd = new System.Timers.Timer(100.0);
 
@@ -66,11 +71,13 @@ internal class UnoSerial
 		{
 			if (ConectarSerial())
 			{
-				// Keeps sending "B" and reading until a reply names the line type, then sends "N"
-				// to stop the debug output.
-				while (true)
+				// Keeps sending "B" and reading after the command wait until a reply names the line
+				// type, then sends "N" to stop the debug output. After TENTATIVAS_DE_LEITURA replies
+				// without it, the query times out.
+				for (int Tentativa = 0; Tentativa < TENTATIVAS_DE_LEITURA; Tentativa++)
 				{
 					_PortaSerial.Write("B");
+					AguardaTempoComando();
 					string text = _PortaSerial.ReadExisting();
 					if (text.Contains("ANALOGICO"))
 					{
@@ -85,12 +92,14 @@ internal class UnoSerial
 						return false;
 					}
 				}
+				throw new TimeoutException("O UNO não informou o tipo da linha.");
 			}
 			// Reached only when the port could not be opened.
 			throw new UnauthorizedAccessException();
 		}
 		catch (Exception ex)
 		{
+			DesconectarSerial();
 			throw ex;
 		}
 	}
@@ -132,7 +141,7 @@ internal class UnoSerial
 	{
 		string text = "";
 		string text2 = "";
-		while (ConectarSerial())
+		for (int Tentativa = 0; Tentativa < TENTATIVAS_DE_LEITURA && ConectarSerial(); Tentativa++)
 		{
 			try
 			{
@@ -160,13 +169,15 @@ internal class UnoSerial
 				}
 				else
 				{
-					// An empty reply retries with a new connection.
+					// An empty reply retries with a new connection, up to TENTATIVAS_DE_LEITURA
+					// times; then the serial stays empty.
 					continue;
 				}
 			}
 			catch (Exception erro)
 			{
 				LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+				DesconectarSerial();
 				text2 = "Erro";
 			}
 			break;
@@ -223,7 +234,7 @@ internal class UnoSerial
 
 	public void AtualizaConfigDigitais()
 	{
-		while (true)
+		for (int Tentativa = 0; Tentativa < TENTATIVAS_DE_LEITURA; Tentativa++)
 		{
 			if (!ConectarSerial())
 			{
@@ -232,11 +243,12 @@ internal class UnoSerial
 			try
 			{
 				_PortaSerial.Write("B");
+				AguardaTempoComando();
 				string text = _PortaSerial.ReadExisting();
 				_PortaSerial.Write("N");
 				string[] array = text.Split(new char[1] { '\r' });
 				// At least two reply lines are needed. Otherwise the method reconnects and tries
-				// again.
+				// again, up to TENTATIVAS_DE_LEITURA times.
 				if (!(text != "") || array.Length <= 1)
 				{
 					DesconectarSerial();
@@ -250,6 +262,7 @@ internal class UnoSerial
 				{
 					if (text2.Contains("ANALOGICO"))
 					{
+						DesconectarSerial();
 						return;
 					}
 					if (text2.Contains("DIGITAL"))
@@ -289,6 +302,7 @@ internal class UnoSerial
 							Sensibilidade = "9";
 							break;
 						}
+						DesconectarSerial();
 						return;
 					}
 					DesconectarSerial();
@@ -298,6 +312,7 @@ internal class UnoSerial
 			}
 			catch (Exception ex)
 			{
+				DesconectarSerial();
 				throw ex;
 			}
 		}
@@ -342,6 +357,7 @@ internal class UnoSerial
 		catch (Exception erro)
 		{
 			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
+			DesconectarSerial();
 			return false;
 		}
 	}
@@ -362,14 +378,15 @@ internal class UnoSerial
 	}
 
 	/// <summary>
-	/// Busy-waits until the timer's Elapsed handler, running on another thread, clears the flag
-	/// after about 200 ms.
+	/// Waits, sleeping 10 ms at a time, until the timer's Elapsed handler, running on another
+	/// thread, clears the volatile flag after about 200 ms.
 	/// </summary>
 	private void AguardaTempoComando()
 	{
 		ConfigureTimerComando();
 		while (_AguardaComando)
 		{
+			System.Threading.Thread.Sleep(10);
 		}
 	}
 
