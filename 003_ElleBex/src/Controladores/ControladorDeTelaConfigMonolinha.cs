@@ -32,7 +32,7 @@ namespace ElleBex.Controladores
         private bool _ConfigurouTensao;
         private UnoSerial Uno;
         private System.Timers.Timer _Timer8s = null;
-        private bool Aguarda8s;
+        private volatile bool Aguarda8s;
         #endregion
 
         #region Construtores
@@ -89,7 +89,7 @@ namespace ElleBex.Controladores
             // them either way.
             int Sensi = 0;
             int Silen = 0;
-            // Ref records which branch completed: 1 for channel, 2 for digital, 3 for analog, and
+            // Ref records which branch completed: 1 for channel, 2 for digital, 4 for analog, and
             // 0 when validation or saving failed. It selects the message in the switch below.
             int Ref = 0;
             if (Uno != null)
@@ -105,15 +105,17 @@ namespace ElleBex.Controladores
                         Debug.Canal = _Tela.txbCanal.Text;
                         ObtenhaServicoDebugMonolinha().SalveDebugMonolinha(Debug);
                         // Ref is raised only after the save. Any failure other than a bad number
-                        // is swallowed without a message and leaves Ref at 0.
+                        // is logged and shown, and leaves Ref at 0.
                         Ref++;
                     }
                     catch (FormatException)
                     {
                         UtilMsgBox.ExibaMsgAdvertencia("Canal inválido: Informe um número inteiro");
                     }
-                    catch (Exception)
+                    catch (Exception Erro)
                     {
+                        LansaroGerenciadorDeExcessoes.RegistreExcessao(Erro, "", "");
+                        UtilMsgBox.ExibaMsgAdvertencia("Não foi possível salvar o canal.");
                     }
                 }
                 else if (_Tela.chkHabilitar.IsChecked.Value)
@@ -154,7 +156,7 @@ namespace ElleBex.Controladores
                 else
                 {
                     Uno.ConfiguraAnalogico();
-                    Ref += 3;
+                    Ref += 4;
                 }
                 switch (Ref)
                 {
@@ -175,8 +177,8 @@ namespace ElleBex.Controladores
                         UtilLogSistema.GereLog("Canal salvo: " + _Tela.txbCanal.Text + " - Linha Digital salva: Sensibilidade: " + Sensi.ToString() + " Tempo de Silencio: " + Silen.ToString(), Lansaro_Componentes.Enumeradores.ProdutosLansaro.MonoLinha);
                         break;
                     case 4:
-                        UtilMsgBox.ExibaMsgSucesso("Canal e Linha Analógica atualizada com sucesso!");
-                        UtilLogSistema.GereLog("Canal salvo: " + _Tela.txbCanal.Text + " e Linha Analógica Salva", Lansaro_Componentes.Enumeradores.ProdutosLansaro.MonoLinha);
+                        UtilMsgBox.ExibaMsgSucesso("Linha Analógica atualizada com sucesso!");
+                        UtilLogSistema.GereLog("Linha Analógica Salva", Lansaro_Componentes.Enumeradores.ProdutosLansaro.MonoLinha);
                         break;
                     default:
                         UtilMsgBox.ExibaMsgSucesso("Alterações atualizadas com sucesso! ");
@@ -268,7 +270,7 @@ namespace ElleBex.Controladores
                 _Tela.lblStatus.Content = "Desconectado";
                 _Tela.lblCanal.Content = "";
                 _Tela.lblPorta.Content = "";
-                _Tela.lblPorta.Content = "";
+                _Tela.lblCanalDigital.Content = "";
                 _Tela.lblSerial.Content = "";
             }
         }
@@ -282,10 +284,20 @@ namespace ElleBex.Controladores
         /// </summary>
         private void InicieTimerDebug()
         {
-            // Fires every 1000 ms on a thread-pool thread and keeps repeating until stopped.
+            // Fires every 1000 ms on a thread-pool thread and keeps repeating until
+            // FinalizeTimerDebug releases it when the screen is unloaded.
             _TimerDebug = new System.Timers.Timer(1000);
             _TimerDebug.Elapsed += new System.Timers.ElapsedEventHandler(_TimerDebug_Elapsed);
             _TimerDebug.Start();
+        }
+
+        /// <summary>
+        /// Libera o timer de debug quando a tela sai da janela
+        /// </summary>
+        public void FinalizeTimerDebug()
+        {
+            if (_TimerDebug != null)
+                _TimerDebug.Dispose();
         }
 
         /// <summary>
@@ -399,8 +411,8 @@ namespace ElleBex.Controladores
         /// </summary>
         private void Aguarde5Segundos()
         {
-            // Blocks the calling thread until _Timer8s_Elapsed clears Aguarda8s, about 6000 ms
-            // after Start.
+            // Blocks the calling thread, sleeping 10 ms at a time, until _Timer8s_Elapsed clears
+            // the volatile Aguarda8s, about 6000 ms after Start.
             Aguarda8s = true;
             _Timer8s = new System.Timers.Timer(6000);
             _Timer8s.Elapsed += new System.Timers.ElapsedEventHandler(_Timer8s_Elapsed);
@@ -408,6 +420,7 @@ namespace ElleBex.Controladores
 
             do
             {
+                Thread.Sleep(10);
             }
             while (Aguarda8s);
         }

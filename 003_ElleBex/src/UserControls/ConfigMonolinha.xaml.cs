@@ -17,6 +17,8 @@ namespace ElleBex.UserControls {
             // The controller is created only after InitializeComponent, so every named control
             // already exists when InicieTela runs.
             ObtenhaControlador().InicieTela();
+            // Each opening of the screen builds a new one; the old one's debug timer ends with it.
+            Unloaded += delegate { ObtenhaControlador().FinalizeTimerDebug(); };
         }
 
         public bool NotificaPercaConexao
