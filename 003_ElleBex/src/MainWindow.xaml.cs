@@ -37,6 +37,7 @@
              if (Lansaro_Componentes.UtilAPP.ProcessoEmExecucao(Title))
              {
                  this.Close();
+                 return;
              }
 
              UtilAbreTela.Inicie(this);
