@@ -263,8 +263,8 @@ namespace ElleBex.Controladores
 
             GravadorConfigurado.SenhaDeAcessoHardware       = _Tela.Gravador.SenhaDeAcessoHardware;
            
-            // With automatic addressing on, the address fields below are still copied, but
-            // configuracaoDeRedeServidorOk has not validated them.
+            // With automatic addressing on, the recorder's address fields below are still copied,
+            // but configuracaoDeRedeServidorOk has not validated them.
             GravadorConfigurado.DhcpHabilitado              = _Tela.ObtenhaInderecoIPAuto;
             GravadorConfigurado.IpDoHardware                = _Tela.IPGravador;
             GravadorConfigurado.MascSubRede                 = _Tela.MascaraDeSubRede;
@@ -457,8 +457,8 @@ namespace ElleBex.Controladores
 
         private Boolean configuracaoDeRedeServidorOk()
         {
-            // With automatic addressing on, all five addresses, including the remote server, skip
-            // validation; the port is checked either way.
+            // With automatic addressing on, the recorder's own four addresses skip validation; the
+            // remote server and the port are checked either way.
             if (!_Tela.ObtenhaInderecoIPAuto)
             {
                 // Checked in this order; the first invalid one is reported and the rest are not
@@ -467,10 +467,10 @@ namespace ElleBex.Controladores
                 if (!validaIP(_Tela.MascaraDeSubRede,  false, true, false, false, false)) return false;
                 if (!validaIP(_Tela.Gateway,           false, false, true,  false, false)) return false;
                 if (!validaIP(_Tela.ServidorDns,       false, false, false, true, false)) return false;
-                if (!validaIP(_Tela.IPServidor,        false, false, false, false, true)) return false;
             }
+            if (!validaIP(_Tela.IPServidor,        false, false, false, false, true)) return false;
 
-            if (!UtilValidaCampo.CampoEhNumerico(_Tela.PortaServidor))
+            if (!UtilValidaCampo.CampoEhNumerico(_Tela.PortaServidor) || Convert.ToInt32(_Tela.PortaServidor) > 65535)
             {
                 UtilMsgBox.ExibaMsgAdvertencia("A porta não foi informada ou é inválida.");
 
