@@ -161,7 +161,7 @@ public class Mascara
 		try
 		{
 			// File.Create overwrites any existing file.
-			FileStream stream = File.Create(Path.Combine(UtilDiretorio.ObtenhaDiretorioDaAplicacao(), "Config_Protocolo.xml"));
+			using FileStream stream = File.Create(Path.Combine(UtilDiretorio.ObtenhaDiretorioDaAplicacao(), "Config_Protocolo.xml"));
 			XmlSerializer xmlSerializer = new XmlSerializer(typeof(Mascara));
 			xmlSerializer.Serialize(stream, this);
 			stream.Close();
@@ -186,7 +186,7 @@ public class Mascara
 		{
 			try
 			{
-				FileStream stream = new FileStream(Path.Combine(UtilDiretorio.ObtenhaDiretorioDaAplicacao(), "Config_Protocolo.xml"), FileMode.Open);
+				using FileStream stream = new FileStream(Path.Combine(UtilDiretorio.ObtenhaDiretorioDaAplicacao(), "Config_Protocolo.xml"), FileMode.Open);
 				XmlSerializer xmlSerializer = new XmlSerializer(typeof(Mascara));
 				// DTDs are prohibited and there is no resolver, so the file cannot pull in
 				// external entities.

@@ -30,7 +30,7 @@
                      ListaP = Process.GetProcessesByName(ARE.NomeDoArquivo.Replace(".exe", "").Trim());
                      foreach (var item in ListaP)
                      {
-                         item.Kill();
+                         using (item) item.Kill();
                      }
                  }
              }
