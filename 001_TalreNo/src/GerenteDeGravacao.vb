@@ -30,7 +30,7 @@ Public Class GerenteDeGravacao
     Private ultimocodigoProtocolo As Integer
     Private _ehReinicioAtualizeXml As Boolean
     Private _UltimaNotificacao As Date = Now()
-    Private _Srv As ServicoDeEscutaEmTempoReal = Nothing
+    Private _SrvEscutaTempoReal As ServicoDeEscutaEmTempoReal = Nothing
     Private _SrvDeOcorrencia As ServicoDeOcorrencia
     Private _ServicoConHardware As ServicoDeConexaoDeHardware
     Private _SrvDeLigacao As ServicoDeLigacao = Nothing
@@ -113,7 +113,7 @@ Public Class GerenteDeGravacao
             _ConfigCanalGravacao = ObtenhaConfiguracaoCanalGravacao()
             CarregueDicionarioDeCanaisHabilitados()
             GereOcorrenciaInicializacaoSoftwareGravacao()
-            RegistreXmlSofwareIniciado()
+            RegistreXmlSoftwareIniciado()
             UtilLogSistema.GereLog("Configurações Carregadas", ProdutosLansaro.TalreNo)
             If Not _ConfiguracaoGravacao Is Nothing Then
                 InicializeUDP()
@@ -305,7 +305,7 @@ Public Class GerenteDeGravacao
             Next
         End If
     End Sub
-    Private Function ObtenhaSerialHardwareDicDeCanaisPorSerial(ByVal Canal As String) As String
+    Private Function ObtenhaSerialHardwareDicDeCanaisPorSerial(ByVal Canal As Integer) As String
         For Each Sr As String In _DicDeCanalPorSerial.Keys
             For Each cnl As Integer In _DicDeCanalPorSerial(Sr)
                 If cnl = Canal Then
@@ -331,7 +331,6 @@ Public Class GerenteDeGravacao
                     End If
                 Case 11
                     If Buffer(2) = 1 AndAlso Buffer(3) >= 3 AndAlso Buffer(21) = 5 Then
-                        Dim DifNotificacao As Integer = DateDiff(DateInterval.Second, _UltimaNotificacao, Now())
                         If ObtenhaOcorrenciaDoDicionario(Canal) <> OcorrenciasDoSistema.Linha_Desconectada AndAlso DateDiff(DateInterval.Second, _UltimaNotificacao, Now()) > 20 Then
                             TrateCanalComTensaoBaixa(Canal, Buffer)
                         End If
@@ -370,17 +369,16 @@ Public Class GerenteDeGravacao
         End If
     End Sub
     Private Sub TrateAudio(ByVal Canal As Integer, ByVal Buffer As Byte(), ByVal Quantidade As Integer, ByVal EndIp As String)
-        Dim LigacaoEmCurso As Ligacao = Nothing
-        Dim Serial1 As String = String.Empty
+        Dim Serial As String = String.Empty
         If Not CanalEstaEmConflito(Canal) AndAlso CanalEstaHabilitado(Canal) Then
             If Not _DicDeLigacoes.ContainsKey(Canal) Then
-                Serial1 = ObtenhaSerialHardwareDicDeCanaisPorSerial(Canal)
-                CrieNovaLigacao(Canal, Serial1)
+                Serial = ObtenhaSerialHardwareDicDeCanaisPorSerial(Canal)
+                CrieNovaLigacao(Canal, Serial)
                 AtualizeLigacaoIniciada(Canal)
                 InicieArquivoWav(Canal)
                 AtualizeBuffersNaoEnviados(Canal, Buffer, Quantidade)
                 AtualizeChamadaEmCursoXmlSupervisor(Canal)
-                AtualizeChamdaEmCursoUDPIntegracao(Canal)
+                AtualizeChamadaEmCursoUDPIntegracao(Canal)
                 AtualizexmlLigacaoEmAndamento(_DicDeLigacoes(Canal), False, False)
                 RemovaOcorrenciaDoDicionario(Canal, Enumeradores.OcorrenciasDoSistema.Linha_Desconectada)
                 RemovaOcorrenciaDoDicionario(Canal, Enumeradores.OcorrenciasDoSistema.Conexao_nterrompida_com_Hardware)
@@ -518,8 +516,6 @@ Public Class GerenteDeGravacao
     End Function
     Private Sub CrieNovaLigacao(ByVal Canal As Integer, ByVal Serial As String)
         _DicDeLigacoes.Add(Canal, New Ligacao(String.Empty, String.Empty, Canal, 4, String.Empty, New List(Of Contato), String.Empty, Serial, 2, Now(), System.DateTime.MinValue, Now(), System.DateTime.MinValue, 0, False, False, String.Empty, 0, String.Empty, String.Empty))
-        Dim Lig As Ligacao = New Ligacao()
-
     End Sub
 #End Region
 #Region "Stop"
@@ -564,7 +560,7 @@ Public Class GerenteDeGravacao
 
 
     End Sub
-    Private Sub AtualizeChamdaEmCursoUDPIntegracao(ByVal Canal As Integer)
+    Private Sub AtualizeChamadaEmCursoUDPIntegracao(ByVal Canal As Integer)
         If _DicDeLigacoes.ContainsKey(Canal) Then
             ObtenhaServicoDeIntegracao.EnvieMsgGravacaoIniciada(Canal)
         End If
@@ -751,7 +747,7 @@ Public Class GerenteDeGravacao
             RemovaOcorrenciaDoDicionario(Ligacao.NumeroDoCanal, Enumeradores.OcorrenciasDoSistema.Conexao_nterrompida_com_Hardware)
         End If
     End Sub
-    Private Sub RegistreXmlSofwareIniciado()
+    Private Sub RegistreXmlSoftwareIniciado()
 
         Dim gravacoes As List(Of LigacaoEmAndamento) = UtilLigacaoEmAndamento.ObtenhaXmlListaDeLigacoes(ProdutosLansaro.TalreNo)
         If gravacoes IsNot Nothing Then
@@ -792,9 +788,9 @@ Public Class GerenteDeGravacao
             End If
 
         Else
-            Dim TimrBina As TimerBinaIntegracao = _DicTimerBinaIntegracao(Canal)
-            TimrBina.ReinicieTimer()
-            _DicTimerBinaIntegracao(Canal) = TimrBina
+            Dim TimerBina As TimerBinaIntegracao = _DicTimerBinaIntegracao(Canal)
+            TimerBina.ReinicieTimer()
+            _DicTimerBinaIntegracao(Canal) = TimerBina
         End If
     End Sub
 #Region "Conflito e Habilitação de Canais"
@@ -862,26 +858,23 @@ Public Class GerenteDeGravacao
         End If
     End Sub
     Private Sub VerifiqueChoqueDeCanais(ByVal Serial As String, ByVal Canal As Integer)
-        Dim canaissCorrespondentesSerial As List(Of String) = New List(Of String)()
         For Each serialHard As String In _DicDeCanalPorSerial.Keys
-            For Each serialDic As Integer In _DicDeCanalPorSerial(serialHard)
-                ObtenhaCanaisEmConflito(serialHard, serialDic)
+            For Each cnl As Integer In _DicDeCanalPorSerial(serialHard)
+                ObtenhaCanaisEmConflito(serialHard, cnl)
             Next
         Next
     End Sub
     Private Sub ObtenhaCanaisEmConflito(ByVal Serial As String, ByVal Canal As Integer)
-        Dim canaissCorrespondentesSerial As List(Of String) = New List(Of String)()
-        Dim serialCanalRepetido As String = String.Empty
-        Dim serialAtual As String = String.Empty
+        Dim seriaisQuePossuemMesmoCanal As List(Of String) = New List(Of String)()
         For Each chvSr As String In _DicDeCanalPorSerial.Keys
             If String.Equals(chvSr, Serial) Then Continue For
             For Each cnl As Integer In _DicDeCanalPorSerial(chvSr)
                 If cnl.Equals(Canal) Then
-                    canaissCorrespondentesSerial.Add(chvSr)
+                    seriaisQuePossuemMesmoCanal.Add(chvSr)
                 End If
             Next
         Next
-        MonteMsgCanaisEmConflito(canaissCorrespondentesSerial, Canal, Serial)
+        MonteMsgCanaisEmConflito(seriaisQuePossuemMesmoCanal, Canal, Serial)
     End Sub
     Private Sub MonteMsgCanaisEmConflito(ByVal ListaDeSeriaisQuePossuemMesmoCanal As List(Of String), ByVal Canal As Integer, ByVal Serial As String)
         Dim SeriaisCanalRepetido As String = String.Empty
@@ -1015,10 +1008,10 @@ Public Class GerenteDeGravacao
 #End Region
 #Region "Servicos"
     Private Function ObtenhaServicoEscutaTempoReal() As ServicoDeEscutaEmTempoReal
-        If _Srv Is Nothing Then
-            _Srv = New ServicoDeEscutaEmTempoReal()
+        If _SrvEscutaTempoReal Is Nothing Then
+            _SrvEscutaTempoReal = New ServicoDeEscutaEmTempoReal()
         End If
-        Return _Srv
+        Return _SrvEscutaTempoReal
     End Function
     Private Function ObtenhaServicoOcorrencia() As ServicoDeOcorrencia
         If _SrvDeOcorrencia Is Nothing Then
