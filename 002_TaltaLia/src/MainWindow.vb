@@ -73,7 +73,7 @@ Public Class MainWindow
     End Sub
 
     'Setando a taxa de transferencia para 115200
-    Private Sub Button1_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Button1.Click
+    Private Sub bto115200_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles bto115200.Click
         cboBaudRate.SelectedIndex = 12
     End Sub
 
