@@ -12,10 +12,8 @@
 
      public static bool CampoEhNumerico(String Campo)
      {
-        int temp = 0; //variavel temp não será usada.....
         // Accepts a leading sign and surrounding spaces. Decimals and values outside the int range
         // give false.
-        bool resultado = int.TryParse(Campo,out temp);
-        return resultado;
+        return int.TryParse(Campo, out _);
      }
  }

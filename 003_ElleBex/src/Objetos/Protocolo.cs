@@ -143,11 +143,11 @@ internal class Protocolo
 			StringProtocolo = numeroPreDefinido;
 		}
 		// Both null and false leave the part out.
-		if (mostrarNumeroDoCanal.GetValueOrDefault() && mostrarNumeroDoCanal.HasValue)
+		if (mostrarNumeroDoCanal == true)
 		{
 			StringProtocolo += Canal;
 		}
-		if (mostrarData.GetValueOrDefault() && mostrarData.HasValue)
+		if (mostrarData == true)
 		{
 			// Only an explicit false gives day-first. Null or true gives yyyyMMdd.
 			if (dataInvertida == false)
@@ -159,7 +159,7 @@ internal class Protocolo
 				StringProtocolo += Data.ToString("yyyyMMdd");
 			}
 		}
-		if (mostrarHora.GetValueOrDefault() && mostrarHora.HasValue)
+		if (mostrarHora == true)
 		{
 			// Only an explicit false gives HHmmss. Null or true gives ssmmHH.
 			if (horaInvertida == false)
@@ -171,7 +171,7 @@ internal class Protocolo
 				StringProtocolo += Data.ToString("ssmmHH");
 			}
 		}
-		if (mostrarNumeroSequencial.GetValueOrDefault() && mostrarNumeroSequencial.HasValue)
+		if (mostrarNumeroSequencial == true)
 		{
 			StringProtocolo += Id;
 		}

@@ -78,14 +78,14 @@ internal class UnoSerial
 				{
 					_PortaSerial.Write("B");
 					AguardaTempoComando();
-					string text = _PortaSerial.ReadExisting();
-					if (text.Contains("ANALOGICO"))
+					string resposta = _PortaSerial.ReadExisting();
+					if (resposta.Contains("ANALOGICO"))
 					{
 						_PortaSerial.Write("N");
 						DesconectarSerial();
 						return true;
 					}
-					if (text.Contains("DIGITAL"))
+					if (resposta.Contains("DIGITAL"))
 					{
 						_PortaSerial.Write("N");
 						DesconectarSerial();
@@ -139,8 +139,8 @@ internal class UnoSerial
 
 	private string ObtenhaSerial()
 	{
-		string text = "";
-		string text2 = "";
+		string resposta = "";
+		string serial = "";
 		for (int Tentativa = 0; Tentativa < TENTATIVAS_DE_LEITURA && ConectarSerial(); Tentativa++)
 		{
 			try
@@ -149,21 +149,20 @@ internal class UnoSerial
 				_PortaSerial.Write("S");
 				// Waits for the 200 ms timer so the reply has time to arrive before it is read.
 				AguardaTempoComando();
-				text = _PortaSerial.ReadExisting();
+				resposta = _PortaSerial.ReadExisting();
 				_PortaSerial.Write("N");
 				DesconectarSerial();
-				string[] array = text.Split(new char[1] { '\r' });
-				if (text != "")
+				string[] linhas = resposta.Split('\r');
+				if (resposta != "")
 				{
-					string[] array2 = array;
-					foreach (string text3 in array2)
+					foreach (string linha in linhas)
 					{
-						if (text3.Contains("SERIAL"))
+						if (linha.Contains("SERIAL"))
 						{
 							// The serial is the 5 characters starting at index 10 of the line
 							// containing SERIAL. A shorter line throws, and the result is "Erro".
-							text2 = text3.Substring(10, 5);
-							return text2;
+							serial = linha.Substring(10, 5);
+							return serial;
 						}
 					}
 				}
@@ -178,27 +177,23 @@ internal class UnoSerial
 			{
 				LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
 				DesconectarSerial();
-				text2 = "Erro";
+				serial = "Erro";
 			}
 			break;
 		}
-		return text2;
+		return serial;
 	}
 
 	private string ObtenhaCanal()
 	{
-		string text = "";
 		try
 		{
-			DebugMonolinha debugMonolinha = ObtenhaServicoDebugMonolinha().ObtenhaDebugMonolinha();
-			text = debugMonolinha.Canal;
-			return text;
+			return ObtenhaServicoDebugMonolinha().ObtenhaDebugMonolinha().Canal;
 		}
 		catch (Exception erro)
 		{
-			text = "Erro";
 			LansaroGerenciadorDeExcessoes.RegistreExcessao(erro);
-			return text;
+			return "Erro";
 		}
 	}
 
@@ -244,35 +239,34 @@ internal class UnoSerial
 			{
 				_PortaSerial.Write("B");
 				AguardaTempoComando();
-				string text = _PortaSerial.ReadExisting();
+				string resposta = _PortaSerial.ReadExisting();
 				_PortaSerial.Write("N");
-				string[] array = text.Split(new char[1] { '\r' });
+				string[] linhas = resposta.Split('\r');
 				// At least two reply lines are needed. Otherwise the method reconnects and tries
 				// again, up to TENTATIVAS_DE_LEITURA times.
-				if (!(text != "") || array.Length <= 1)
+				if (resposta == "" || linhas.Length <= 1)
 				{
 					DesconectarSerial();
 					continue;
 				}
 				// The first line is overwritten with the second, so the second line is checked
 				// first.
-				array[0] = array[1];
-				string[] array2 = array;
-				foreach (string text2 in array2)
+				linhas[0] = linhas[1];
+				foreach (string linha in linhas)
 				{
-					if (text2.Contains("ANALOGICO"))
+					if (linha.Contains("ANALOGICO"))
 					{
 						DesconectarSerial();
 						return;
 					}
-					if (text2.Contains("DIGITAL"))
+					if (linha.Contains("DIGITAL"))
 					{
 						// Silence is the single digit at index 41 times two, so '3' gives "6". A
 						// non-digit throws.
-						Silencio = (Convert.ToInt32(text2.Substring(41, 1)) * 2).ToString();
+						Silencio = (Convert.ToInt32(linha.Substring(41, 1)) * 2).ToString();
 						// The two characters at index 37 map to sensitivity levels 1 to 9. An
 						// unlisted code leaves Sensibilidade unchanged.
-						switch (text2.Substring(37, 2))
+						switch (linha.Substring(37, 2))
 						{
 						case "S1":
 							Sensibilidade = "1";

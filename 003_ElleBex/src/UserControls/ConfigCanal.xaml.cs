@@ -103,17 +103,17 @@ public partial class ConfigCanal : UserControl
 	/// </summary>
 	private void VerifiqueLimpaTempoSilencio()
 	{
-		bool flag = false;
+		bool haCanalDigital = false;
 		// Every child of stackPanelCanal is cast to ConfigCanal, so any other element type there
 		// throws.
 		foreach (ConfigCanal child in FormPrincipal.stackPanelCanal.Children)
 		{
 			if (child.ehDigital)
 			{
-				flag = true;
+				haCanalDigital = true;
 			}
 		}
-		if (!flag)
+		if (!haCanalDigital)
 		{
 			FormPrincipal.TempoSilencioVox = 0;
 			FormPrincipal.txtTempoSilencioVox.IsEnabled = false;

@@ -1,12 +1,10 @@
-#pragma warning disable 1591
-
 namespace ElleBex.UserControls {
     
     
     /// <summary>
     /// ConfigMonolinha
     /// </summary>
-    public partial class ConfigMonolinha : System.Windows.Controls.UserControl, System.Windows.Markup.IComponentConnector {
+    public partial class ConfigMonolinha : System.Windows.Controls.UserControl {
         
         private ElleBex.Controladores.ControladorDeTelaConfigMonolinha _Controlador = null;
 

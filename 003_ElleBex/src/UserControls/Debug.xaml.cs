@@ -1,12 +1,10 @@
-#pragma warning disable 1591
-
 namespace ElleBex.UserControls {
     
     
     /// <summary>
     /// Debug
     /// </summary>
-    public partial class Debug : System.Windows.Controls.UserControl, System.Windows.Markup.IComponentConnector {
+    public partial class Debug : System.Windows.Controls.UserControl {
 
         public Debug()
         {
