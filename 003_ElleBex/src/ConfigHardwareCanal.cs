@@ -8,7 +8,7 @@ internal class ConfigHardwareCanal
 
 	private bool _LinhaEhAnalogica;
 
-	private int? _SensiblidadeVox;
+	private int? _SensibilidadeVox;
 
 	private bool _LinhaHabilitada;
 
@@ -40,11 +40,11 @@ internal class ConfigHardwareCanal
 	{
 		get
 		{
-			return _SensiblidadeVox;
+			return _SensibilidadeVox;
 		}
 		set
 		{
-			_SensiblidadeVox = value;
+			_SensibilidadeVox = value;
 		}
 	}
 
@@ -64,11 +64,11 @@ internal class ConfigHardwareCanal
 	{
 	}
 
-	public ConfigHardwareCanal(int Canal, bool LinhaEhAnalogica, int? SensiblidadeVox, bool LinhaHabilitada)
+	public ConfigHardwareCanal(int Canal, bool LinhaEhAnalogica, int? SensibilidadeVox, bool LinhaHabilitada)
 	{
 		_Canal = Canal;
 		_LinhaEhAnalogica = LinhaEhAnalogica;
-		_SensiblidadeVox = SensiblidadeVox;
+		_SensibilidadeVox = SensibilidadeVox;
 		_LinhaHabilitada = LinhaHabilitada;
 	}
 }

@@ -41,7 +41,7 @@
              }
 
              UtilAbreTela.Inicie(this);
-             IniciteTelaPrincipal(); 
+             InicieTelaPrincipal(); 
              MostreStatusDoServico();
          }
 
@@ -73,7 +73,7 @@
              UtilImagem.MostreImagem(imgStatusSrv, Img);
          }
 
-         private void IniciteTelaPrincipal()
+         private void InicieTelaPrincipal()
          {
              ObtenhaControlador().InicieTelaPrincipal(); 
          }
@@ -240,7 +240,7 @@
              PareOuInicieServicoDeGravacao();
          }
 
-         private void Button_Click_1(object sender, RoutedEventArgs e)
+         private void btoProtocolo_Click(object sender, RoutedEventArgs e)
          {
              UtilAbreTela.AbreTelaProtocolo();
          }

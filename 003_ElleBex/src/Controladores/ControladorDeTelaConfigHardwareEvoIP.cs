@@ -265,7 +265,7 @@ namespace ElleBex.Controladores
            
             // With automatic addressing on, the recorder's address fields below are still copied,
             // but configuracaoDeRedeServidorOk has not validated them.
-            GravadorConfigurado.DhcpHabilitado              = _Tela.ObtenhaInderecoIPAuto;
+            GravadorConfigurado.DhcpHabilitado              = _Tela.ObtenhaEnderecoIPAuto;
             GravadorConfigurado.IpDoHardware                = _Tela.IPGravador;
             GravadorConfigurado.MascSubRede                 = _Tela.MascaraDeSubRede;
             GravadorConfigurado.GatewayPadrao               = _Tela.Gateway;
@@ -278,7 +278,7 @@ namespace ElleBex.Controladores
 
             // Value throws when empty, so configuracaoNumeroDaPrimeiraLinhaOk must have passed
             // first. An empty silence time is sent as 0.
-            GravadorConfigurado.NumeroDaPrimeiraLinha       = _Tela.NumeroPrimeroCanal.Value;
+            GravadorConfigurado.NumeroDaPrimeiraLinha       = _Tela.NumeroPrimeiroCanal.Value;
             GravadorConfigurado.TempoDeSilencio             = _Tela.TempoSilencioVox.HasValue ? _Tela.TempoSilencioVox.Value : 0;
 
             return GravadorConfigurado;
@@ -443,7 +443,7 @@ namespace ElleBex.Controladores
         private Boolean configuracaoNumeroDaPrimeiraLinhaOk()
         {
             // Any value passes, including zero or negatives; only a field without a value fails.
-            if (!_Tela.NumeroPrimeroCanal.HasValue)
+            if (!_Tela.NumeroPrimeiroCanal.HasValue)
             {
                 UtilMsgBox.ExibaMsgAdvertencia("O número do primeiro canal não foi informado ou é inválido.");
 
@@ -459,7 +459,7 @@ namespace ElleBex.Controladores
         {
             // With automatic addressing on, the recorder's own four addresses skip validation; the
             // remote server and the port are checked either way.
-            if (!_Tela.ObtenhaInderecoIPAuto)
+            if (!_Tela.ObtenhaEnderecoIPAuto)
             {
                 // Checked in this order; the first invalid one is reported and the rest are not
                 // looked at.
@@ -626,7 +626,7 @@ namespace ElleBex.Controladores
                     return new ConfigHardwareCanal(item.Canal,
                                                    item.ehAnalogica,
                                                    item.SensibilidadeVox,
-                                                   item.ListaEstaHabilitada);
+                                                   item.LinhaEstaHabilitada);
             }
 
             return null;

@@ -31,8 +31,8 @@ namespace ElleBex.Controladores
         private Lansaro_Componentes.ServicoDeConfiguracaoDebugMonolinha _SrvConfigDebug = null;
         private bool _ConfigurouTensao;
         private UnoSerial Uno;
-        private System.Timers.Timer _Timer8s = null;
-        private volatile bool Aguarda8s;
+        private System.Timers.Timer _Timer6s = null;
+        private volatile bool Aguarda6s;
         #endregion
 
         #region Construtores
@@ -120,9 +120,8 @@ namespace ElleBex.Controladores
                 }
                 else if (_Tela.chkHabilitar.IsChecked.Value)
                 {
-                    // Both fields must be whole numbers from 1 to 9, because TesteNumero1a10
-                    // rejects 10.
-                    if (TesteNumero1a10(_Tela.txbSensibilidade.Text) && TesteNumero1a10(_Tela.txbSilencio.Text))
+                    // Both fields must be whole numbers from 1 to 9.
+                    if (TesteNumero1a9(_Tela.txbSensibilidade.Text) && TesteNumero1a9(_Tela.txbSilencio.Text))
                     {
                         Sensi = Convert.ToInt32(_Tela.txbSensibilidade.Text);
                         Silen = Convert.ToInt32(_Tela.txbSilencio.Text);
@@ -136,17 +135,17 @@ namespace ElleBex.Controladores
                     }
                     else
                     {
-                        if (!TesteNumero1a10(_Tela.txbSensibilidade.Text) && !TesteNumero1a20(_Tela.txbSilencio.Text))
+                        if (!TesteNumero1a9(_Tela.txbSensibilidade.Text) && !TesteNumero1a19(_Tela.txbSilencio.Text))
                         {
                             UtilMsgBox.ExibaMsgAdvertencia("Os valores de Sensibilidade e Tempo de Silêncio são inválidos. Esses valores precisam ser números inteiros de 1 a 9. ");
                         }
                         else
                         {
-                            if (!TesteNumero1a10(_Tela.txbSensibilidade.Text))
+                            if (!TesteNumero1a9(_Tela.txbSensibilidade.Text))
                             {
                                 UtilMsgBox.ExibaMsgAdvertencia("O valor da Sensibilidade VOX é inválido. Esse valor precisa ser um número inteiro de 1 a 9. ");
                             }
-                            if (!TesteNumero1a10(_Tela.txbSilencio.Text))
+                            if (!TesteNumero1a9(_Tela.txbSilencio.Text))
                             {
                                 UtilMsgBox.ExibaMsgAdvertencia("O valor do tempo de Silêncio é inválido. Esse valor precisa ser um número inteiro de 1 a 19. ");
                             }
@@ -191,7 +190,7 @@ namespace ElleBex.Controladores
         /// True only for integers 1 to 9. Empty or non-numeric text returns false, and "10" and "0"
         /// both fail.
         /// </summary>
-        private bool TesteNumero1a10(string numero)
+        private bool TesteNumero1a9(string numero)
         {
             try
             {
@@ -211,7 +210,7 @@ namespace ElleBex.Controladores
         /// <summary>
         /// Same test with an upper bound of 19.
         /// </summary>
-        private bool TesteNumero1a20(string numero)
+        private bool TesteNumero1a19(string numero)
         {
             try
             {
@@ -358,9 +357,9 @@ namespace ElleBex.Controladores
                 // The debug configuration is saved after the off-hook prompt and before the first
                 // wait. The two waits give the line about 6000 ms for each hook state.
                 SalveConfigDebug();
-                Aguarde5Segundos();
+                Aguarde6Segundos();
                 UtilMsgBox.ExibaMsgAdvertencia("Atenção: Coloque o telefone no gancho.");
-                Aguarde5Segundos();
+                Aguarde6Segundos();
 
                 UtilMsgBox.ExibaMsgSucesso("Configuração de tensão finalizada..");
 
@@ -409,31 +408,31 @@ namespace ElleBex.Controladores
         /// Cria um timer para sincronizar as operações de telefonia necessárias para 
         /// configurar a tensão
         /// </summary>
-        private void Aguarde5Segundos()
+        private void Aguarde6Segundos()
         {
-            // Blocks the calling thread, sleeping 10 ms at a time, until _Timer8s_Elapsed clears
-            // the volatile Aguarda8s, about 6000 ms after Start.
-            Aguarda8s = true;
-            _Timer8s = new System.Timers.Timer(6000);
-            _Timer8s.Elapsed += new System.Timers.ElapsedEventHandler(_Timer8s_Elapsed);
-            _Timer8s.Start();
+            // Blocks the calling thread, sleeping 10 ms at a time, until _Timer6s_Elapsed clears
+            // the volatile Aguarda6s, about 6000 ms after Start.
+            Aguarda6s = true;
+            _Timer6s = new System.Timers.Timer(6000);
+            _Timer6s.Elapsed += new System.Timers.ElapsedEventHandler(_Timer6s_Elapsed);
+            _Timer6s.Start();
 
             do
             {
                 Thread.Sleep(10);
             }
-            while (Aguarda8s);
+            while (Aguarda6s);
         }
 
         /// <summary>
         /// Termina a espera de 6 segundos para a configuração da tensão.
         /// </summary>
-        private void _Timer8s_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
+        private void _Timer6s_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
-            Aguarda8s = false;
+            Aguarda6s = false;
             // Stops and drops the timer, so each wait creates its own.
-            _Timer8s.Stop();
-            _Timer8s = null;
+            _Timer6s.Stop();
+            _Timer6s = null;
         }
 
         /// <summary>

@@ -91,7 +91,7 @@ namespace ElleBex.Controladores
                 _Tela.UsrConfigIntegracao.CarregueConfiguracoes();
 
                 //Carregar as configurações de EvoIP
-                CarregueConfigoEvoIp();
+                CarregueConfigEvoIp();
 
                 //Listar os gravadores da rede
                 AtualizeGravadoresConectados();
@@ -106,7 +106,7 @@ namespace ElleBex.Controladores
         /// <summary>
         /// Carrega as configurações do EvoIP
         /// </summary>
-        public void CarregueConfigoEvoIp()
+        public void CarregueConfigEvoIp()
         {
             // This call is not inside a try. A failure here propagates to InicieTela, whose catch
             // then also skips listing the connected recorders.
@@ -188,8 +188,8 @@ namespace ElleBex.Controladores
 
                 //2 - Rastrear os gravadores evo na rede
                 List<RastreioIP> ListaRastreioEvo = null;
-                List<RastreioIP> TList = null;
-                List<RastreioIP> OList = null;
+                List<RastreioIP> ListaComBroadcast = null;
+                List<RastreioIP> ListaSemBroadcast = null;
 
                 // The two Inbox fields set in this branch are reused later by
                 // AbraTelaConfigGravador. A scan must therefore precede opening the recorder
@@ -199,13 +199,13 @@ namespace ElleBex.Controladores
                     ListaRastreioEvo = new List<RastreioIP>();
 
                     //2.1 Rastrear com broadcast
-                    TList = ObtenhaServicoRastreioEvo().ObtenhaGravadoresEvo(true);
-                    _ServidorInbox = ObtenhaRastreioServidorInbox(TList);
+                    ListaComBroadcast = ObtenhaServicoRastreioEvo().ObtenhaGravadoresEvo(true);
+                    _ServidorInbox = ObtenhaRastreioServidorInbox(ListaComBroadcast);
 
 
                     //2.2 Rastrear sem broadcast
-                    OList = ObtenhaServicoRastreioEvo().ObtenhaGravadoresEvo(false);
-                    _EvoInbox = ObtenhaRastreioEvoInbox(OList);
+                    ListaSemBroadcast = ObtenhaServicoRastreioEvo().ObtenhaGravadoresEvo(false);
+                    _EvoInbox = ObtenhaRastreioEvoInbox(ListaSemBroadcast);
 
                     // The recorder entry takes the server's network data, product and date. The
                     // grid row and the settings window then show the server's values for the
@@ -250,14 +250,14 @@ namespace ElleBex.Controladores
                 else
                 {
                     //Obtém os gravadores Evo na rede sem broadcast
-                    OList = ObtenhaServicoRastreioEvo().ObtenhaGravadoresEvo(false);
+                    ListaSemBroadcast = ObtenhaServicoRastreioEvo().ObtenhaGravadoresEvo(false);
 
 
                     //3 Procurar gravador IP
                     List<RastreioIP> ListaRastreioIP = ObtenhaServicoRastreioIP().ObtenhaGravadoresIP();
 
                     //4 Preencher a lista com os gravadores rastreados ordenados
-                    List<RastreioIP> ListaRastreio = ObtenhaListaTodosGravadores(ListaRastreioIP, OList);
+                    List<RastreioIP> ListaRastreio = ObtenhaListaTodosGravadores(ListaRastreioIP, ListaSemBroadcast);
 
                     //5 Preencher a lista com os gravadores rastreados
                     _Tela.grdGravadores.DataContext = ListaRastreio;

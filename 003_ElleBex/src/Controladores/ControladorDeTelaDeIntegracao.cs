@@ -40,7 +40,7 @@ namespace ElleBex.Controladores
 
         #region Metodos Publicos
 
-        public void CarregueConfiguracaoesDeIntegracao()
+        public void CarregueConfiguracoesDeIntegracao()
         {
             try
             {

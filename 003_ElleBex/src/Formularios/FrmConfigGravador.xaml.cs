@@ -106,8 +106,8 @@ namespace ElleBex.Formularios
         {
             ApliqueVisibilidade();
 
-            ObtenhaInderecoIPAuto = _ServidorInbox.DhcpHabilitado;
-            IPManual = !ObtenhaInderecoIPAuto;
+            ObtenhaEnderecoIPAuto = _ServidorInbox.DhcpHabilitado;
+            IPManual = !ObtenhaEnderecoIPAuto;
 
             //Quando Dhcp está configurado, limpar os campos de IP Gravador, Máscara de Subrede, Gateway e Servidor DNS.
             if (!_ServidorInbox.DhcpHabilitado)
@@ -140,8 +140,8 @@ namespace ElleBex.Formularios
             // handler, which unlocks the manual fields. rdObterIPAuto is already checked by the
             // XAML, so setting it again raises no Checked event; that is why the else branch calls
             // LimpaConfigManual itself.
-            ObtenhaInderecoIPAuto = Gravador.DhcpHabilitado;
-            IPManual = !ObtenhaInderecoIPAuto;
+            ObtenhaEnderecoIPAuto = Gravador.DhcpHabilitado;
+            IPManual = !ObtenhaEnderecoIPAuto;
 
             //Quando Dhcp está configurado, limpar os campos de IP, Mascar Subrede, Gateway e Servidor DNS.
             if (!Gravador.DhcpHabilitado)
@@ -201,7 +201,7 @@ namespace ElleBex.Formularios
         /// </summary>
         private void MostreInformacoesDeConfigGravador()
         {
-            NumeroPrimeroCanal = Gravador.NumeroDaPrimeiraLinha;
+            NumeroPrimeiroCanal = Gravador.NumeroDaPrimeiraLinha;
 
             if (Gravador.QuantidadeDeLinhas >= 1)
                 TrateInfoLinha01();
@@ -309,7 +309,7 @@ namespace ElleBex.Formularios
 
             // Evo units report the enabled state per line; other units derive it from the shifted
             // channel number.
-            ConfigCanal.ListaEstaHabilitada = ehGravadorEvo ? EstaHabilitada : (UtilCanal.CanalEstaAtivo(NumeroCanalDeslocado));
+            ConfigCanal.LinhaEstaHabilitada = ehGravadorEvo ? EstaHabilitada : (UtilCanal.CanalEstaAtivo(NumeroCanalDeslocado));
 
             ElleBex.Utilidades.UtilImagem.MostreImagem(ConfigCanal.UserImage, CaminhoDaImagem);
 
@@ -322,7 +322,7 @@ namespace ElleBex.Formularios
         /// Returns null when the box is not numeric. The setter needs a value: null throws
         /// InvalidOperationException from .Value.
         /// </summary>
-        public int? NumeroPrimeroCanal
+        public int? NumeroPrimeiroCanal
         {
             get
             {
@@ -339,7 +339,7 @@ namespace ElleBex.Formularios
         }
 
         /// <summary>
-        /// Same rules as NumeroPrimeroCanal.
+        /// Same rules as NumeroPrimeiroCanal.
         /// </summary>
         public int? TempoSilencioVox
         {
@@ -409,7 +409,7 @@ namespace ElleBex.Formularios
             }
         }
 
-        public Boolean ObtenhaInderecoIPAuto
+        public Boolean ObtenhaEnderecoIPAuto
         {
             get
             {

@@ -65,7 +65,7 @@ namespace ElleBex.Formularios
         /// is offered only when date or hour is checked. The mask is then rebuilt from the whole
         /// form.
         /// </summary>
-        private void Button_Click_1(object sender, RoutedEventArgs e)
+        private void AtualizePreVisualizacao(object sender, RoutedEventArgs e)
         {
             if (this.ckbData.IsChecked == false)
                 this.ckbDataInvertida.IsEnabled = false;
@@ -84,7 +84,7 @@ namespace ElleBex.Formularios
         /// <summary>
         /// Runs on both double-click and focus, so entering the box always discards its number.
         /// </summary>
-        private void txbNumeroPreDefinido_MouseLeftButtonDown(object sender, RoutedEventArgs e)
+        private void LimpeNumeroPreDefinido(object sender, RoutedEventArgs e)
         {
             this.txbNumeroPreDefinido.Text = "";
             this.txbNumeroPreDefinido.Opacity = 100;
@@ -94,7 +94,7 @@ namespace ElleBex.Formularios
         /// Saves _m as last rebuilt, or as imported if nothing changed. On failure the window stays
         /// open with the error in the preview label.
         /// </summary>
-        public void Button_Click_2(object sender, RoutedEventArgs e)
+        public void btSalvar_Click(object sender, RoutedEventArgs e)
         {
             if(!_m.export())
                 this.protocoloPreVisualizacao.Content = "Erro de Exportação!!!";

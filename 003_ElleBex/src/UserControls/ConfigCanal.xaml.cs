@@ -66,7 +66,7 @@ public partial class ConfigCanal : UserControl
 		}
 	}
 
-	public bool ListaEstaHabilitada
+	public bool LinhaEstaHabilitada
 	{
 		get
 		{

@@ -87,7 +87,7 @@ namespace ElleBex.UserControls
             set { this._TelaEmConfiguracao = value; }
         }
 
-        private void Label_MouseLeftButtonDown_1(object sender, MouseButtonEventArgs e)
+        private void lblRemover_MouseLeftButtonDown(object sender, MouseButtonEventArgs e)
         {
 
             // The selected index goes to the controller as is, so it is -1 when no row is

@@ -141,7 +141,7 @@ namespace ElleBex.UserControls {
         }
 
 
-        private void Label_MouseLeftButtonDown_1(object sender, System.Windows.Input.MouseButtonEventArgs e)
+        private void lblLimpar_MouseLeftButtonDown(object sender, System.Windows.Input.MouseButtonEventArgs e)
         {
             stackPanelDebug.Children.Clear();
         }
@@ -159,7 +159,7 @@ namespace ElleBex.UserControls {
         /// <summary>
         /// The label wires this to MouseUp, so it runs when a click is released.
         /// </summary>
-        private void lbComunicacao_MouseDoubleClick(object sender, System.Windows.Input.MouseButtonEventArgs e)
+        private void lbComunicacao_MouseUp(object sender, System.Windows.Input.MouseButtonEventArgs e)
         {
             // The file name is appended with no separator, so the application directory must end
             // with one.

@@ -58,7 +58,7 @@ namespace ElleBex.UserControls
 
         public void CarregueConfiguracoes()
         {
-            this.ObtenhaControlador().CarregueConfiguracaoesDeIntegracao();
+            this.ObtenhaControlador().CarregueConfiguracoesDeIntegracao();
         }
 
         public void SalveConfiguracaoDeIntegracao()

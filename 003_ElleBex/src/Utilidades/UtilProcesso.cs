@@ -56,11 +56,11 @@
          /// </summary>
          public static bool ServicoEstaEmExecucao()
          {
-             ServiceController ServicoSrv1;
-             ServicoSrv1 = new ServiceController("Lansaro_Gerenciador_Servicos");
+             ServiceController ControladorDoServico;
+             ControladorDoServico = new ServiceController("Lansaro_Gerenciador_Servicos");
              try
              {
-                 switch (ServicoSrv1.Status)
+                 switch (ControladorDoServico.Status)
                  {
                      case ServiceControllerStatus.Running:
                          return true;
@@ -82,8 +82,8 @@
              }
              finally
              {
-                 ServicoSrv1.Dispose();
-                 ServicoSrv1 = null;
+                 ControladorDoServico.Dispose();
+                 ControladorDoServico = null;
              }
          }
 
@@ -94,11 +94,11 @@
          /// </summary>
          public static bool ServicoEstaParado()
          {
-             ServiceController ServicoSrv1;
-             ServicoSrv1 = new ServiceController("Lansaro_Gerenciador_Servicos");
+             ServiceController ControladorDoServico;
+             ControladorDoServico = new ServiceController("Lansaro_Gerenciador_Servicos");
              try
              {
-                 switch (ServicoSrv1.Status)
+                 switch (ControladorDoServico.Status)
                  {
                      case ServiceControllerStatus.Running:
                          return false;
@@ -120,22 +120,22 @@
              }
              finally
              {
-                 ServicoSrv1.Dispose();
-                 ServicoSrv1 = null;
+                 ControladorDoServico.Dispose();
+                 ControladorDoServico = null;
              }
          }
 
          public static bool InicieServicoDeGravacao()
          {
-             ServiceController ServicoSrv1;
-             ServicoSrv1 = new ServiceController("Lansaro_Gerenciador_Servicos");
+             ServiceController ControladorDoServico;
+             ControladorDoServico = new ServiceController("Lansaro_Gerenciador_Servicos");
              try
              {
                  // WaitForStatus throws a TimeoutException after 2.5 s. That ends in the warning
                  // below and a false result, even if the service finishes starting later.
                  TimeSpan timeout = TimeSpan.FromMilliseconds(2500);
-                 ServicoSrv1.Start();
-                 ServicoSrv1.WaitForStatus(ServiceControllerStatus.Running, timeout);
+                 ControladorDoServico.Start();
+                 ControladorDoServico.WaitForStatus(ServiceControllerStatus.Running, timeout);
                  // Reads the status again through a new controller, so the result reflects the
                  // state after the wait.
                  return ServicoEstaEmExecucao();
@@ -146,23 +146,23 @@
              }
              finally
              {
-                 ServicoSrv1.Dispose();
-                 ServicoSrv1 = null; 
+                 ControladorDoServico.Dispose();
+                 ControladorDoServico = null; 
              }
              return false;
          }
 
          public static bool PareServicoDeGravacao()
          {
-             ServiceController ServicoSrv1;
-             ServicoSrv1 = new ServiceController("Lansaro_Gerenciador_Servicos");
+             ServiceController ControladorDoServico;
+             ControladorDoServico = new ServiceController("Lansaro_Gerenciador_Servicos");
              try
              {
                  // Same 2.5 s limit as starting. Stop also throws if the service is not installed
                  // or is already stopped.
                  TimeSpan timeout = TimeSpan.FromMilliseconds(2500);
-                 ServicoSrv1.Stop();
-                 ServicoSrv1.WaitForStatus(ServiceControllerStatus.Stopped, timeout);
+                 ControladorDoServico.Stop();
+                 ControladorDoServico.WaitForStatus(ServiceControllerStatus.Stopped, timeout);
                  return ServicoEstaParado();
              }
              catch (Exception)
@@ -171,8 +171,8 @@
              }
              finally
              {
-                 ServicoSrv1.Dispose();
-                 ServicoSrv1 = null; 
+                 ControladorDoServico.Dispose();
+                 ControladorDoServico = null; 
              }
              return false;
          }

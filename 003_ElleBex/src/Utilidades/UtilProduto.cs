@@ -122,29 +122,29 @@
 
          private static void CrieProduto(String Moldura, String Imagem, String Engrenagem, ProdutoLansaro Produto,MainWindow Tela)
          {
-             ElleBex.UserControls.Produto New = new ElleBex.UserControls.Produto();
+             ElleBex.UserControls.Produto UserControlProduto = new ElleBex.UserControls.Produto();
 
-             UtilImagem.MostreImagem(New.moldura, Moldura);
-             UtilImagem.MostreImagem(New.ImageProduto, Imagem);
-             UtilImagem.MostreImagem(New.imgConfig, Engrenagem);
+             UtilImagem.MostreImagem(UserControlProduto.moldura, Moldura);
+             UtilImagem.MostreImagem(UserControlProduto.ImageProduto, Imagem);
+             UtilImagem.MostreImagem(UserControlProduto.imgConfig, Engrenagem);
 
-             New.lblNomeProduto.Content = Produto.DescricaoDoProduto;
+             UserControlProduto.lblNomeProduto.Content = Produto.DescricaoDoProduto;
 
              // define cor dos componentes do produto de acordo com o status de instalação
              String HexaCor = Produto.EstaInstalado ? "#FF006699" : "#FF6D6D6D";
 
              // ARGB hex: the leading FF is full opacity. Blue for installed, grey otherwise.
              Color Cor = (Color)ColorConverter.ConvertFromString(HexaCor);
-             New.lblNomeProduto.Foreground = new SolidColorBrush(Cor);
-             New.lblConfig.Foreground = new SolidColorBrush(Cor);
+             UserControlProduto.lblNomeProduto.Foreground = new SolidColorBrush(Cor);
+             UserControlProduto.lblConfig.Foreground = new SolidColorBrush(Cor);
 
-             New.ProdutoLansaro = Produto; //injetando o produto no CC
+             UserControlProduto.ProdutoLansaro = Produto; //injetando o produto no CC
              // Only installed products are added to the window's list; every product still gets a
              // control.
              if (Produto.EstaInstalado)
                 Tela.ProdutosInstalados.Add(Produto);
 
-             _ListaUserControlProduto.Add(New);
+             _ListaUserControlProduto.Add(UserControlProduto);
          }
 
          /// <summary>

@@ -24,15 +24,15 @@
              UsuarioDoCanal Usr = ObtenhaUsuarioDoCanal(CanalDeslocado);
              if (Usr != null)
              {
-                 ElleBex.UserControls.UsrInfoCanal New = new UsrInfoCanal();
+                 ElleBex.UserControls.UsrInfoCanal UserControlInfoCanal = new UsrInfoCanal();
                  // Two-digit padding: 5 gives "Canal 05", 128 gives "Canal 128".
                  String NomeCanal = "Canal " + CanalDeslocado.ToString("00");
-                 New.lblCanal.Content = NomeCanal;
+                 UserControlInfoCanal.lblCanal.Content = NomeCanal;
                  // Placeholder entries are named exactly like the channel, so a matching name
                  // means no real user is assigned.
-                 New.lblNomeUser.Content = String.Equals(NomeCanal,Usr.NomeDoUsuario)?"Sem usuário":Usr.NomeDoUsuario;
-                 UtilImagem.MostreImagem(New.UserImage,ObtenhaImagemUsuario(CanalDeslocado));
-                 return New;
+                 UserControlInfoCanal.lblNomeUser.Content = String.Equals(NomeCanal,Usr.NomeDoUsuario)?"Sem usuário":Usr.NomeDoUsuario;
+                 UtilImagem.MostreImagem(UserControlInfoCanal.UserImage,ObtenhaImagemUsuario(CanalDeslocado));
+                 return UserControlInfoCanal;
              }
              else
                  return null;
