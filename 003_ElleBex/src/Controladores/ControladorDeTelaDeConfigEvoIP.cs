@@ -9,6 +9,7 @@ using System.Windows.Controls;
 using System.Windows.Input;
 using Lansaro_Componentes.Excessoes;
 using ElleBex.Utilidades;
+using ElleBex.Contantes;
 
 
 namespace ElleBex.Controladores
@@ -131,7 +132,7 @@ namespace ElleBex.Controladores
             {
                 // string.Compare matches the whole text exactly. A null IP compares as different,
                 // so it never matches.
-                if (string.Compare(Rastreio.IPAtualDoGravador, "128.0.0.2") == 0)
+                if (string.Compare(Rastreio.IPAtualDoGravador, Constantes.IP_GRAVADOR_EVO_INBOX) == 0)
                 {
                     return Rastreio;
                 }

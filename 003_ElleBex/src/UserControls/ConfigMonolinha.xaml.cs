@@ -163,7 +163,7 @@ namespace ElleBex.UserControls {
         {
             // The file name is appended with no separator, so the application directory must end
             // with one.
-            string executavel_terminal_serial = Lansaro_Componentes.Utilidades.UtilDiretorio.ObtenhaDiretorioDaAplicacao() + @"TALTALIA.exe";
+            string executavel_terminal_serial = Lansaro_Componentes.Utilidades.UtilDiretorio.ObtenhaDiretorioDaAplicacao() + Contantes.Constantes.NOME_EXE_TALTALIA;
             System.Diagnostics.Process.Start(executavel_terminal_serial);
         }
 

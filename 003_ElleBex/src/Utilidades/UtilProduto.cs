@@ -9,6 +9,7 @@
  using ElleBex;
  using Lansaro_Componentes.Utilidades;
  using Lansaro_Componentes.Enumeradores;
+ using ElleBex.Contantes;
  
  namespace ElleBex.Utilidades
  {
@@ -131,7 +132,7 @@
              UserControlProduto.lblNomeProduto.Content = Produto.DescricaoDoProduto;
 
              // define cor dos componentes do produto de acordo com o status de instalação
-             String HexaCor = Produto.EstaInstalado ? "#FF006699" : "#FF6D6D6D";
+             String HexaCor = Produto.EstaInstalado ? Constantes.COR_AZUL : Constantes.COR_CINZA;
 
              // ARGB hex: the leading FF is full opacity. Blue for installed, grey otherwise.
              Color Cor = (Color)ColorConverter.ConvertFromString(HexaCor);
