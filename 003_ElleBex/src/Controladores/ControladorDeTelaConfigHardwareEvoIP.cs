@@ -69,7 +69,7 @@ namespace ElleBex.Controladores
             Int32 rowIndex = _Tela.UserControlEvoIP.ObtenhaIndiceGravadorSelecionado();
 
             // A negative index means no row is selected and the grid is left as is.
-            if (!(rowIndex < 0))
+            if (rowIndex >= 0)
             {
                 List<RastreioIP> lstGravadores = _Tela.UserControlEvoIP.GravadoresRastreados;
 
@@ -120,10 +120,6 @@ namespace ElleBex.Controladores
             // and the local recorder is always sent through the Evo path.
             if (_Tela.ProdutoLansaro == Enumeradores.ProdutosLansaro.InBox)
             {
-                RastreioIP oGravLocal = new RastreioIP();
-
-                RastreioIP oGravRemote = new RastreioIP();
-
                 Lansaro_Componentes.ObjetosDeNegocio.AjustesInbox oAjustes = new Lansaro_Componentes.ObjetosDeNegocio.AjustesInbox();
 
                 ConfigRedeInbox oConfigInternalRede = new ConfigRedeInbox();
@@ -148,7 +144,7 @@ namespace ElleBex.Controladores
 
                 // Reference assignment, not a copy: the changes below also alter oGravConfigurado,
                 // which desabiliteLinhasConfigCanal receives afterwards.
-                oGravLocal = oGravConfigurado;
+                RastreioIP oGravLocal = oGravConfigurado;
 
                 // The local recorder keeps its current address values from EvoInbox, with DHCP off
                 // and EvoInbox's port, while the typed values went to the InBox unit.
@@ -478,7 +474,7 @@ namespace ElleBex.Controladores
 
                 return false;
             }
-            else if (!(Convert.ToInt32(_Tela.PortaServidor) > 0))
+            else if (Convert.ToInt32(_Tela.PortaServidor) <= 0)
             {
                 UtilMsgBox.ExibaMsgAdvertencia("A porta deve ser informada.");
 
@@ -525,43 +521,35 @@ namespace ElleBex.Controladores
                 switch (i)
                 {
                     case 1:
-                        Boolean Linha01Ok = configuracaoCanalOk(i);
-                        if (!Linha01Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 2:
-                        Boolean Linha02Ok = configuracaoCanalOk(i);
-                        if (!Linha02Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 3:
-                        Boolean Linha03Ok = configuracaoCanalOk(i);
-                        if (!Linha03Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 4:
-                        Boolean Linha04Ok = configuracaoCanalOk(i);
-                        if (!Linha04Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 5:
-                        Boolean Linha05Ok = configuracaoCanalOk(i);
-                        if (!Linha05Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 6:
-                        Boolean Linha06Ok = configuracaoCanalOk(i);
-                        if (!Linha06Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 7:
-                        Boolean Linha07Ok = configuracaoCanalOk(i);
-                        if (!Linha07Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
 
                     case 8:
-                        Boolean Linha08Ok = configuracaoCanalOk(i);
-                        if (!Linha08Ok) return false;
+                        if (!configuracaoCanalOk(i)) return false;
                         break;
                 }
             }

@@ -292,21 +292,15 @@ namespace ElleBex.Controladores
             // whole list is ordered by first line number.
             List<RastreioIP> ListaTodos = new List<RastreioIP>();
 
-            RastreioIP Rastreio;
-
             foreach (RastreioIP RastreioEvo in ListaEvo)
             {
-                Rastreio = RastreioEvo;
-
-                ListaTodos.Add(Rastreio);
+                ListaTodos.Add(RastreioEvo);
             }
 
 
             foreach (RastreioIP RastreioIp in ListaIP)
             {
-                Rastreio = RastreioIp;
-
-                ListaTodos.Add(Rastreio);
+                ListaTodos.Add(RastreioIp);
             }
 
             //Ordenar a Lista

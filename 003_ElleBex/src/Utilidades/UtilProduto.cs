@@ -154,8 +154,6 @@
          /// </summary>
          public static ProdutosLansaro? ObtenhaProdutoLansaro(UIElement TelaEmConfig)
          {
-             bool lancaExcecao = false;
-
              if (TelaEmConfig is ConfigEvoIP) //localiza a configuração do evoip
              {
                  return ProdutosLansaro.IP_EVO;
@@ -168,10 +166,7 @@
              {
                  return ProdutosLansaro.USB;
              }
-             if (!lancaExcecao)
-                 throw new ApplicationException("Produto não implementado para obtenção da integração.");
-
-             return null;
+             throw new ApplicationException("Produto não implementado para obtenção da integração.");
          }
 
      }
