@@ -59,13 +59,13 @@
              {
                  Msg = "Parar serviço de gravação";
                  Status = "Iniciado";
-                 Img = Path.Combine(Lansaro_Componentes.Utilidades.UtilDiretorio.ObtenhaDiretorioDeImagensDaApp(), "ligado.png"); ;
+                 Img = Path.Combine(Lansaro_Componentes.Utilidades.UtilDiretorio.ObtenhaDiretorioDeImagensDaApp(), "ligado.png");
              }
              else
              {
                  Msg = "Iniciar serviço de gravação";
                  Status = "Parado";
-                 Img = Path.Combine(Lansaro_Componentes.Utilidades.UtilDiretorio.ObtenhaDiretorioDeImagensDaApp(), "desligado.png"); ;
+                 Img = Path.Combine(Lansaro_Componentes.Utilidades.UtilDiretorio.ObtenhaDiretorioDeImagensDaApp(), "desligado.png");
              }
 
              lblStatus.Content = Status;
