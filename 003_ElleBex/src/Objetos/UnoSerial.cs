@@ -161,8 +161,7 @@ internal class UnoSerial
 						{
 							// The serial is the 5 characters starting at index 10 of the line
 							// containing SERIAL. A shorter line throws, and the result is "Erro".
-							serial = linha.Substring(10, 5);
-							return serial;
+							return linha.Substring(10, 5);
 						}
 					}
 				}
